@@ -3,7 +3,6 @@ Imports System.Net.Sockets
 Partial Public Class frmModbus
     Inherits System.Windows.Forms.Form
 
-    Const READ_BUFFER_SIZE As Integer = 1000
 
     Private Sub btnConnect_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnConnect.Click
         ' The device tree is cleared before connecting, and the dialog opens with the first device

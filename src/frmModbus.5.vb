@@ -3,7 +3,6 @@ Imports System.Net.sockets
 Imports System.Threading
 Partial Public Class frmModbus
   Inherits System.Windows.Forms.Form
-  Const READ_BUFFER_SIZE As Integer = 1000
 
   Public Structure CONF
     Dim IP() As Byte
@@ -481,11 +480,12 @@ Partial Public Class frmModbus
     OpenFileDialog1.FilterIndex = 2
     OpenFileDialog1.RestoreDirectory = True
     OpenFileDialog1.FileName = ""
+    Dim len As Int16
     If (OpenFileDialog1.ShowDialog = System.Windows.Forms.DialogResult.OK) Then
       Dim mFileName As String = OpenFileDialog1.FileName
       Dim mFileStream As System.IO.FileStream = System.IO.File.OpenRead(mFileName)
       Dim icount As Int16
-      Dim len As Int16 = mFileStream.Length
+      len = mFileStream.Length
       icount = mFileStream.Read(buffer, 0, len)
       mFileStream.Close()
     Else

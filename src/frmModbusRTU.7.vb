@@ -258,8 +258,8 @@ Partial Public Class frmModbusRtu
                     ' The version is big-endian in hundredths. For example, bytes 0x01, 0x2C give
                     ' 300, shown as "3", and 250 is shown as "2.5".
                     HardVer = inBuf(2) * 256 + inBuf(3)
-                    labVer.Text = Format(HardVer / 100, "###0.##")
-                    labVer_V3.Text = Format(HardVer / 100, "###0.##")
+                    labVer.Text = Strings.Format(HardVer / 100, "###0.##")
+                    labVer_V3.Text = Strings.Format(HardVer / 100, "###0.##")
                     Label55.Text = "设备类型: " & Chr(inBuf(4)) & Chr(inBuf(5)) & Chr(inBuf(6)) & Chr(inBuf(7)) & Chr(inBuf(8)) & Chr(inBuf(9)) & Chr(inBuf(10))
                     ' A '1' in byte 10 marks a single-CAN model, so the CAN2 controls are hidden
                     ' and the filter modes are limited to CAN1.

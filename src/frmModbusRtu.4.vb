@@ -6,7 +6,6 @@ Imports System.Net.Sockets
 
 Partial Public Class frmModbusRtu
     Inherits System.Windows.Forms.Form
-    Const FILTERNUM As Int32 = 12
 
 
     Private Sub GetIP()

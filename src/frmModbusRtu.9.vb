@@ -8,7 +8,6 @@ Partial Public Class frmModbusRtu
     '过滤器变量液晶屏
     '设备版本
     '3.03版
-    Const RS232_CFG_LEN_VER303 As Integer = &H80  '长度为128字节
 
     Public Structure CONF
         Dim IP() As Byte   '127.0.0.1存储格式：0x01,0x00,0x00,0x7f        

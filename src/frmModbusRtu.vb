@@ -80,6 +80,7 @@ Partial Public Class frmModbusRtu
     ''' reads or writes.
     ''' </summary>
     Private Const RS232_CFG_LEN_VER201 As Integer = 26
+    Private Const CFG_LEN As Integer = RS232_CFG_LEN_VER201
     Private Const FILTERNUM As Integer = 12
     Private Const RS232_CFG_LEN_VER303 As Integer = 128
     Private bin() As Byte
