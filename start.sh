@@ -1,8 +1,15 @@
 #!/usr/bin/env bash
-# Builds EtherCanConfig and starts it (under Mono) with its connect dialog.
+# Builds EtherCanConfig and its stand-in devices, starts the stand-ins, then the program (under
+# Mono) with its connect dialog. Answer the dialog with:
+#   Modbus/Tcp-Can  IP 127.0.0.1
 set -euo pipefail
 cd "$(dirname "$0")"
 dotnet build src/EtherCanConfig.vbproj -v q -nologo >/dev/null
+dotnet build stubs/DeviceStubs.vbproj -v q -nologo >/dev/null
+stubs=stubs/bin/Debug/net48/DeviceStubs.exe
+pids=()
+trap 'kill "${pids[@]}" 2>/dev/null' EXIT
+mono $stubs gateway ip=127.0.0.1 mode=${GATEWAY_MODE:-2} & pids+=($!)
 export MONO_IOMAP=all
 cd src/bin/Debug/net48
-exec mono EtherCanConfig.exe
+mono EtherCanConfig.exe

@@ -768,6 +768,8 @@ Partial Public Class frmModbus
 
                 Me.PanelFirst.Visible = False
                 Me.PanelModbus.Dock = DockStyle.Fill
+                btnOpen.Enabled = True
+                btnSaveAs.Enabled = True
                 isConnect = True
                 Me.TreeViewDevices.Nodes.Add("1", mIp, 1, 1)
                 Me.TreeViewDevices.Nodes("1").Nodes.Add("Communication Setting")

@@ -1,0 +1,27 @@
+' Starts one stand-in device from the command line and keeps it running until the process ends:
+'   DeviceStubs gateway ip=127.0.0.1 mode=2 sn=GW123456789
+Imports System.Threading
+
+Module Program
+    Function Setting(ByVal args As String(), ByVal key As String, ByVal def As String) As String
+        For Each a As String In args
+            If a.StartsWith(key & "=") Then Return a.Substring(key.Length + 1)
+        Next
+        Return def
+    End Function
+
+    Sub Main(ByVal args As String())
+        Dim ip As String = Setting(args, "ip", "127.0.0.1")
+        Dim mode As Byte = CByte(Setting(args, "mode", "2"))
+        Dim sn As String = Setting(args, "sn", "SN000000001")
+        Select Case If(args.Length > 0, args(0), "")
+            Case "gateway"
+                Dim d As New ModbusGatewayStub(ip, mode, sn)
+            Case Else
+                Console.Error.WriteLine("usage: DeviceStubs gateway [ip=..] [mode=1|2] [sn=..]")
+                Return
+        End Select
+        Console.WriteLine(args(0) & " stand-in ready")
+        Thread.Sleep(Timeout.Infinite)
+    End Sub
+End Module
