@@ -456,11 +456,11 @@ Public Class FrmCANet
                             Case 0
                                 gCANSet(readBuffer(7) - 1).CanBaud = mValue
                                 If (readBuffer(7) = 1) Then
-                                    ' Baud is shown in hex, while the other CAN values are shown
-                                    ' in decimal.
-                                    ListViewCan1.Items(1).SubItems(1).Text = Hex(gCANSet(readBuffer(7) - 1).CanBaud)
+                                    ' Baud is shown in decimal like the other CAN values, so
+                                    ' DownLoadPara's Val reads it back unchanged.
+                                    ListViewCan1.Items(1).SubItems(1).Text = gCANSet(readBuffer(7) - 1).CanBaud.ToString
                                 Else
-                                    ListViewCan2.Items(1).SubItems(1).Text = Hex(gCANSet(readBuffer(7) - 1).CanBaud)
+                                    ListViewCan2.Items(1).SubItems(1).Text = gCANSet(readBuffer(7) - 1).CanBaud.ToString
                                 End If
                             Case 2
                                 gCANSet(readBuffer(7) - 1).CanMode = mValue Mod 256
@@ -805,7 +805,7 @@ Public Class FrmCANet
             Dim ip As String
 
             szFileName = OpenFileDialog1.FileName
-            ip = ReadINI(szFileName, "Setting", "IP")
+            ip = ReadINI(szFileName, "Setting", "IP Address")
             ' Loading a file replaces the tree and all three lists without contacting the device.
             ' DownLoad sends them to whichever device is connected.
             TreeViewDevices.Nodes.Clear()

@@ -1,5 +1,6 @@
 ' Starts one stand-in device from the command line and keeps it running until the process ends:
 '   DeviceStubs gateway ip=127.0.0.1 mode=2 sn=GW123456789
+'   DeviceStubs canet ip=127.0.0.2 mode=2 sn=CN123456789
 Imports System.Threading
 
 Module Program
@@ -17,8 +18,10 @@ Module Program
         Select Case If(args.Length > 0, args(0), "")
             Case "gateway"
                 Dim d As New ModbusGatewayStub(ip, mode, sn)
+            Case "canet"
+                Dim d As New CanetStub(ip, mode, sn)
             Case Else
-                Console.Error.WriteLine("usage: DeviceStubs gateway [ip=..] [mode=1|2] [sn=..]")
+                Console.Error.WriteLine("usage: DeviceStubs gateway|canet [ip=..] [mode=1|2] [sn=..]")
                 Return
         End Select
         Console.WriteLine(args(0) & " stand-in ready")
