@@ -329,6 +329,7 @@ Partial Public Class frmModbusRtu
         dlgConnect.cmbDeviceType.SelectedIndex = 0
         If dlgConnect.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
             If moRS232.IsOpen Then
+                RecDataThread.Abort()
                 moRS232.Close()
             End If
             ConnectDevice(gComNum)
