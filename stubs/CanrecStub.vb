@@ -24,9 +24,8 @@ Public Class CanrecStub
     ''' While set, the device answers nothing.
     ''' </summary>
     Public Mute As Boolean
+    Public ReadOnly Firmware As New FirmwareImage
     Private mClockOffset As TimeSpan
-    Private mFirmware(65535) As Byte
-    Private mFirmwareLength As Integer
     Private ReadOnly mLink As String
     Private ReadOnly mMaster As Integer
     Private ReadOnly mSlave As Integer
@@ -94,17 +93,6 @@ Public Class CanrecStub
         Dim t As New Thread(AddressOf Serve) With {.IsBackground = True}
         t.Start()
     End Sub
-
-    ''' <summary>
-    ''' The bytes loaded by the last firmware update, in address order.
-    ''' </summary>
-    Public ReadOnly Property Firmware As Byte()
-        Get
-            Dim b(mFirmwareLength - 1) As Byte
-            Array.Copy(mFirmware, b, mFirmwareLength)
-            Return b
-        End Get
-    End Property
 
     Public ReadOnly Property Clock As DateTime
         Get
@@ -185,28 +173,12 @@ Public Class CanrecStub
     End Function
 
     ''' <summary>
-    ''' 0A 04 serial number, 0A 01 start, 0A 02 addrLo addrHi n + 128 bytes (echoed), 0A 03
-    ''' totLo totHi, answered 0A 03 when the total matches what arrived, 8A 03 otherwise.
+    ''' A firmware chunk 0A 02 addrLo addrHi n + 128 bytes is answered with itself.
     ''' </summary>
     Private Function FirmwareAnswer(ByVal f As Byte()) As Byte()
-        Select Case f(1)
-            Case 4
-                Dim r As New List(Of Byte) From {&HA, 4, 0, 0, 0}
-                r.AddRange(("GC" & SerialNumber).PadRight(11).Select(Function(c) CByte(AscW(c))))
-                Return r.ToArray()
-            Case 1
-                mFirmwareLength = 0
-                Return {&HA, 1, 0, 0, 0, 0, 0, 0, 0, 0}
-            Case 2
-                Dim address As Integer = f(2) + f(3) * 256
-                Array.Copy(f, 5, mFirmware, address, f(4))
-                mFirmwareLength = Math.Max(mFirmwareLength, address + f(4))
-                Return f
-            Case 3
-                Dim ok As Boolean = f(2) + f(3) * 256 = mFirmwareLength
-                Return {If(ok, &HA, &H8A), 3, f(2), f(3), 0, 0, 0, 0, 0, 0}
-        End Select
-        Return Nothing
+        If f(1) = 4 Then Return FirmwareImage.SerialNumberAnswer("GC" & SerialNumber)
+        Dim r As Byte() = Firmware.Answer(f)
+        Return If(f(1) = 2, f, r)
     End Function
 
     Private Sub Serve()

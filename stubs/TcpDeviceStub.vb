@@ -1,6 +1,6 @@
 ' Stand-in helper, not a device of its own: the TCP side shared by the gateway stand-ins. It
 ' listens on a loopback address, cuts what arrives into frames, answers each one after a short
-' pause as a device would, and keeps the firmware that the 0A 01..04 frames load.
+' pause as a device would, and keeps the firmware that the 0A frames load (FirmwareImage).
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Threading
@@ -13,8 +13,7 @@ Public MustInherit Class TcpDeviceStub
     Public SerialNumber As String
     Private mListener As TcpListener
     Private ReadOnly mClients As New List(Of TcpClient)
-    Private mFirmware(65535) As Byte
-    Private mFirmwareLength As Integer
+    Public ReadOnly Firmware As New FirmwareImage
 
     Protected Sub New(ByVal ip As String, ByVal mode As Byte, ByVal sn As String)
         Me.Mode = mode
@@ -25,17 +24,6 @@ Public MustInherit Class TcpDeviceStub
         Dim t As New Thread(AddressOf AcceptLoop) With {.IsBackground = True}
         t.Start()
     End Sub
-
-    ''' <summary>
-    ''' The bytes loaded by the last firmware update, in offset order.
-    ''' </summary>
-    Public ReadOnly Property Firmware As Byte()
-        Get
-            Dim b(mFirmwareLength - 1) As Byte
-            Array.Copy(mFirmware, b, mFirmwareLength)
-            Return b
-        End Get
-    End Property
 
     ''' <summary>
     ''' The length of the frame at the start of buf: 0 while more bytes are needed, -1 when buf
@@ -54,33 +42,8 @@ Public MustInherit Class TcpDeviceStub
         Return If(buf(1) = 2, 133, 10)
     End Function
 
-    ''' <summary>
-    ''' Firmware frames: 0A 04 serial number, 0A 01 start, 0A 02 offLo offHi n data, 0A 03 totLo
-    ''' totHi, answered 0A 03 when the total matches what arrived, 8A 03 otherwise.
-    ''' </summary>
     Private Function FirmwareAnswer(ByVal f As Byte()) As Byte()
-        Select Case f(1)
-            Case 4
-                Dim r(15) As Byte
-                r(0) = &HA
-                r(1) = 4
-                For i As Integer = 0 To 10
-                    r(5 + i) = AscW(SerialNumber.PadRight(11)(i))
-                Next
-                Return r
-            Case 1
-                mFirmwareLength = 0
-                Return New Byte() {&HA, 1, 0, 0, 0, 0, 0, 0, 0, 0}
-            Case 2
-                Dim offset As Integer = f(2) + f(3) * 256
-                Array.Copy(f, 5, mFirmware, offset, f(4))
-                mFirmwareLength = Math.Max(mFirmwareLength, offset + f(4))
-                Return Nothing
-            Case 3
-                Dim ok As Boolean = f(2) + f(3) * 256 = mFirmwareLength
-                Return New Byte() {If(ok, &HA, &H8A), 3, f(2), f(3), 0, 0, 0, 0, 0, 0}
-        End Select
-        Return Nothing
+        Return If(f(1) = 4, FirmwareImage.SerialNumberAnswer(SerialNumber), Firmware.Answer(f))
     End Function
 
     Private Sub AcceptLoop()

@@ -140,7 +140,7 @@ Public Class CanetTests
                 ui.FileAnswer = path
                 f.btnOpenFile.PerformClick()
                 Assert.Equal({"down app success"}, ui.Messages)
-                Assert.Equal(data, s.Firmware)
+                Assert.Equal(data, s.Firmware.Bytes)
             End Using
         Finally
             File.Delete(path)

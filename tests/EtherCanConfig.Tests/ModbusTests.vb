@@ -188,7 +188,7 @@ Public Class ModbusTests
                 ui.FileAnswer = path
                 f.btnOpenFile.PerformClick()
                 Assert.Equal({"down app success"}, ui.Messages)
-                Assert.Equal(data, s.Firmware)
+                Assert.Equal(data, s.Firmware.Bytes)
             End Using
         Finally
             File.Delete(path)
