@@ -105,58 +105,42 @@ Public Class CanetTests
 
     <Fact>
     Public Sub SaveAsThenOpenRestoresTheLists()
-        Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString() & ".cfg")
-        Try
-            Using s As New CanetStub(Ip, 2, "CN123456789"), ui As New UiDriver
-                Dim f = Open()
-                f.btnUpLoad.PerformClick()
-                ui.FileAnswer = path
-                f.btnSaveAs.PerformClick()
-                Assert.Contains("[CAN2]", File.ReadAllText(path))
-                f.ListViewCan1.Items.Clear()
-                f.ListViewCan2.Items.Clear()
-                f.btnOpen.PerformClick()
-                Assert.Equal({"UpLoad Data Success!", "Save As Success!"}, ui.Messages)
-                Assert.Equal({"4001", "500000", "0", "0"}, Values(f.ListViewCan1))
-                Assert.Equal({"4002", "250000", "1", "2"}, Values(f.ListViewCan2))
-                Assert.Equal(" 192. 168. 1. 20", f.TreeViewDevices.Nodes("1").Text)
-            End Using
-        Finally
-            File.Delete(path)
-        End Try
+        Using s As New CanetStub(Ip, 2, "CN123456789"), ui As New UiDriver
+            Dim f = Open()
+            f.btnUpLoad.PerformClick()
+            Dim path As String = ui.TempFile(".cfg")
+            f.btnSaveAs.PerformClick()
+            Assert.Contains("[CAN2]", File.ReadAllText(path))
+            f.ListViewCan1.Items.Clear()
+            f.ListViewCan2.Items.Clear()
+            f.btnOpen.PerformClick()
+            Assert.Equal({"UpLoad Data Success!", "Save As Success!"}, ui.Messages)
+            Assert.Equal({"4001", "500000", "0", "0"}, Values(f.ListViewCan1))
+            Assert.Equal({"4002", "250000", "1", "2"}, Values(f.ListViewCan2))
+            Assert.Equal(" 192. 168. 1. 20", f.TreeViewDevices.Nodes("1").Text)
+        End Using
     End Sub
 
     <Fact>
     Public Sub FirmwareUpdateLoadsTheFileIntoTheDevice()
-        Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString() & ".bin")
-        Dim data(299) As Byte
-        Call New Random(3).NextBytes(data)
-        File.WriteAllBytes(path, data)
-        Try
-            Using s As New CanetStub(Ip, 1, "CN123456789"), ui As New UiDriver
-                Dim f = Open()
-                f.btnDownApp.PerformClick()
-                Assert.Equal("DeviceSN:CN123456789", f.labSn.Text)
-                ui.FileAnswer = path
-                f.btnOpenFile.PerformClick()
-                Assert.Equal({"down app success"}, ui.Messages)
-                Assert.Equal(data, s.Firmware.Bytes)
-            End Using
-        Finally
-            File.Delete(path)
-        End Try
+        Using s As New CanetStub(Ip, 1, "CN123456789"), ui As New UiDriver
+            Dim data(299) As Byte
+            Call New Random(3).NextBytes(data)
+            File.WriteAllBytes(ui.TempFile(".bin"), data)
+            Dim f = Open()
+            f.btnDownApp.PerformClick()
+            Assert.Equal("DeviceSN:CN123456789", f.labSn.Text)
+            f.btnOpenFile.PerformClick()
+            Assert.Equal({"down app success"}, ui.Messages)
+            Assert.Equal(data, s.Firmware.Bytes)
+        End Using
     End Sub
 
     <Fact>
     Public Sub ConnectButtonAsksAgainAndReconnects()
         Using s As New CanetStub(Ip, 2, "CN123456789"), ui As New UiDriver
             Dim f = Open()
-            ui.OnForm = Sub(d)
-                            If TypeOf d Is dlgConnect AndAlso d.Visible Then
-                                CType(d, dlgConnect).txtIP.Text = Ip
-                                CType(d, dlgConnect).OK_Button.PerformClick()
-                            End If
-                        End Sub
+            ui.AnswerConnectDialog(Ip)
             f.btnConnect.PerformClick()
             Assert.Equal(1, f.TreeViewDevices.Nodes.Count)
             Assert.True(f.btnUpLoad.Enabled)

@@ -73,12 +73,7 @@ Public Class ModbusTests
     Public Sub ConnectButtonAsksAgainAndReconnects()
         Using s = Stub(), ui As New UiDriver
             Dim f = Connected(Open())
-            ui.OnForm = Sub(d)
-                            If TypeOf d Is dlgConnect AndAlso d.Visible Then
-                                CType(d, dlgConnect).txtIP.Text = Ip
-                                CType(d, dlgConnect).OK_Button.PerformClick()
-                            End If
-                        End Sub
+            ui.AnswerConnectDialog(Ip)
             f.btnConnect.PerformClick()
             Assert.Equal(Ip, f.TreeViewDevices.Nodes("1").Text)
             Assert.Equal(3, f.TreeViewDevices.Nodes("1").Nodes.Count)
@@ -150,50 +145,40 @@ Public Class ModbusTests
 
     <Fact>
     Public Sub SaveAsThenOpenRestoresTheLists()
-        Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString() & ".cfg")
-        Try
-            Using s = Stub(), ui As New UiDriver
-                Dim f = Connected(Open())
-                f.btnUpLoad.PerformClick()
-                ui.FileAnswer = path
-                f.btnSaveAs.PerformClick()
-                Assert.Contains("[Trasmit CAN]", File.ReadAllText(path))
-                f.ListViewRec.Items.Clear()
-                f.ListViewSend.Items.Clear()
-                f.ListViewComm.Items.Clear()
-                f.TreeViewDevices.Nodes.Clear()
-                f.btnOpen.PerformClick()
-                Assert.Equal({"UpLoad Data Success!", "Save As Success!"}, ui.Messages)
-                Assert.Equal(" 192. 168. 1. 10", f.TreeViewDevices.Nodes("1").Text)
-                Assert.Equal("500000", f.ListViewComm.Items(3).SubItems(1).Text)
-                Assert.Equal({"0123,1,0,01,5", "12345678,1,0,10,4"}, Cells(f.ListViewRec))
-                Assert.Equal({"81,0,0,103,8,1,1000"}, Cells(f.ListViewSend))
-            End Using
-        Finally
-            File.Delete(path)
-        End Try
+        Using s = Stub(), ui As New UiDriver
+            Dim f = Connected(Open())
+            f.btnUpLoad.PerformClick()
+            Dim path As String = ui.TempFile(".cfg")
+            f.btnSaveAs.PerformClick()
+            Assert.Contains("[Trasmit CAN]", File.ReadAllText(path))
+            f.ListViewRec.Items.Clear()
+            f.ListViewSend.Items.Clear()
+            f.ListViewComm.Items.Clear()
+            f.TreeViewDevices.Nodes.Clear()
+            f.btnOpen.PerformClick()
+            Assert.Equal({"UpLoad Data Success!", "Save As Success!"}, ui.Messages)
+            Assert.Equal(" 192. 168. 1. 10", f.TreeViewDevices.Nodes("1").Text)
+            Assert.Equal("500000", f.ListViewComm.Items(3).SubItems(1).Text)
+            Assert.Equal({"0123,1,0,01,5", "12345678,1,0,10,4"}, Cells(f.ListViewRec))
+            Assert.Equal({"81,0,0,103,8,1,1000"}, Cells(f.ListViewSend))
+        End Using
     End Sub
 
     <Fact>
     Public Sub FirmwareUpdateLoadsTheFileIntoTheDevice()
-        Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString() & ".bin")
-        Dim data(299) As Byte
-        Call New Random(7).NextBytes(data)
-        File.WriteAllBytes(path, data)
-        Try
-            Using s = Stub(1), ui As New UiDriver
-                Dim f = Open()
-                f.btnDownApp.PerformClick()
-                Assert.Equal("DeviceSN:GW123456789", f.labSn.Text)
-                ui.FileAnswer = path
-                f.btnOpenFile.PerformClick()
-                Assert.Equal({"down app success"}, ui.Messages)
-                Assert.Equal(data, s.Firmware.Bytes)
-            End Using
-        Finally
-            File.Delete(path)
-        End Try
+        Using s = Stub(1), ui As New UiDriver
+            Dim data(299) As Byte
+            Call New Random(7).NextBytes(data)
+            File.WriteAllBytes(ui.TempFile(".bin"), data)
+            Dim f = Open()
+            f.btnDownApp.PerformClick()
+            Assert.Equal("DeviceSN:GW123456789", f.labSn.Text)
+            f.btnOpenFile.PerformClick()
+            Assert.Equal({"down app success"}, ui.Messages)
+            Assert.Equal(data, s.Firmware.Bytes)
+        End Using
     End Sub
+
     <Fact>
     Public Sub MapTablesShownInTheListsParseBackToTheSameBytes()
         Using f As New frmModbus

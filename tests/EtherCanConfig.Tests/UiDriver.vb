@@ -14,6 +14,7 @@ Public Class UiDriver
     Public ReadOnly Messages As New List(Of String)
     Public FileAnswer As String
     Public OnForm As Action(Of Form)
+    Private ReadOnly mTempFiles As New List(Of String)
     Private WithEvents mTimer As New System.Windows.Forms.Timer With {.Interval = 30}
     Private Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
 
@@ -39,6 +40,27 @@ Public Class UiDriver
     End Sub
 
     ''' <summary>
+    ''' A new temporary path, given to the next file dialog and deleted at Dispose.
+    ''' </summary>
+    Public Function TempFile(ByVal extension As String) As String
+        FileAnswer = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString() & extension)
+        mTempFiles.Add(FileAnswer)
+        Return FileAnswer
+    End Function
+
+    ''' <summary>
+    ''' Answers the connect dialog with OK, after typing ip when one is given.
+    ''' </summary>
+    Public Sub AnswerConnectDialog(Optional ByVal ip As String = Nothing)
+        OnForm = Sub(f)
+                     Dim dlg As dlgConnect = TryCast(f, dlgConnect)
+                     If dlg Is Nothing OrElse Not dlg.Visible Then Return
+                     If ip IsNot Nothing Then dlg.txtIP.Text = ip
+                     dlg.OK_Button.PerformClick()
+                 End Sub
+    End Sub
+
+    ''' <summary>
     ''' Pumps messages until the condition holds; False after the time runs out.
     ''' </summary>
     Public Shared Function WaitFor(ByVal condition As Func(Of Boolean), Optional ByVal ms As Integer = 10000) As Boolean
@@ -56,6 +78,9 @@ Public Class UiDriver
         mTimer.Dispose()
         For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
             f.Close()
+        Next
+        For Each path As String In mTempFiles
+            IO.File.Delete(path)
         Next
     End Sub
 End Class
