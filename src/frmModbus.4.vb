@@ -283,11 +283,11 @@ Partial Public Class frmModbus
             mChar = ""
             'Can ID
             t1 = myHex(rbuf(i + 3)) '高地址 &H10
-            If Not t1 = "00" Then mChar = mChar + t1
+            If Not (t1 = "00" And mChar = "") Then mChar = mChar + t1
             t1 = myHex(rbuf(i + 2)) '高地址 &H10
-            If Not t1 = "00" Then mChar = mChar + t1
+            If Not (t1 = "00" And mChar = "") Then mChar = mChar + t1
             t1 = myHex(rbuf(i + 1))      '中间Bit1~Bit8
-            If Not t1 = "00" Then mChar = mChar + t1
+            If Not (t1 = "00" And mChar = "") Then mChar = mChar + t1
             mChar = mChar + myHex(rbuf(i))      '最低Bit0~Bit3
             i = i + 4                                   '指向Format   Note: 1: Extended ID(29bit) 0: Standard ID(11bit)
             ListViewRec.Items(i1).SubItems.Add(Trim(mChar))
@@ -337,11 +337,11 @@ Partial Public Class frmModbus
             mChar = ""
             'Can ID
             t1 = myHex(rbuf(i + 3)) '高地址 &H10
-            If Not t1 = "00" Then mChar = mChar + t1
+            If Not (t1 = "00" And mChar = "") Then mChar = mChar + t1
             t1 = myHex(rbuf(i + 2)) '高地址 &H10
-            If Not t1 = "00" Then mChar = mChar + t1
+            If Not (t1 = "00" And mChar = "") Then mChar = mChar + t1
             t1 = myHex(rbuf(i + 1))      '中间Bit1~Bit8
-            If Not t1 = "00" Then mChar = mChar + t1
+            If Not (t1 = "00" And mChar = "") Then mChar = mChar + t1
             mChar = mChar + myHex(rbuf(i))      '最低Bit0~Bit3
             i = i + 4                                   '指向Format   Note: 1: Extended ID(29bit) 0: Standard ID(11bit)
             ListViewSend.Items(i1).SubItems.Add(Trim(mChar))

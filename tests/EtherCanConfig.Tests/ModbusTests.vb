@@ -102,29 +102,30 @@ Public Class ModbusTests
             f.TreeViewDevices.SelectedNode = f.TreeViewDevices.Nodes("1").Nodes(1)
             f.ListViewRec.Items(0).Selected = True
             Assert.Equal(f.ListViewRec.BackColor, f.ListViewRec.Items(0).BackColor)
-            f.txtRecID.Text = "7FF"
+            f.txtRecID.Text = "18EA00FE"
             Assert.Equal(Drawing.Color.Red, f.ListViewRec.Items(0).BackColor)
             f.ListViewRec.Items(0).Selected = False
             f.ListViewRec.Items(1).Selected = True
             f.btnRecDelete.PerformClick()
             f.Button1.PerformClick()
-            Assert.Equal({"7FF,1,0,01,5", "0,0,0,0,0"}, Cells(f.ListViewRec))
+            Assert.Equal({"18EA00FE,1,0,01,5", "0,0,0,0,0"}, Cells(f.ListViewRec))
             f.TreeViewDevices.SelectedNode = f.TreeViewDevices.Nodes("1").Nodes(2)
             f.btnSendAdd.PerformClick()
             f.ListViewSend.Items(1).Selected = True
+            f.txtSendID.Text = "0C00F003"
             f.txtSendAddr.Text = "105"
             f.TreeViewDevices.SelectedNode = f.TreeViewDevices.Nodes("1").Nodes(0)
             f.ListViewComm.Items(3).Selected = True
             f.txtComEdit.Text = "250000"
             f.btnDownLoad.PerformClick()
             Assert.Equal({"UpLoad Data Success!", "Download data Success!"}, ui.Messages)
-            Assert.Equal(New Byte() {2, &HFF, 7, 0, 0, 1, 0, 1, 5, 0, 0, 0, 0, 0, 0, 0, 0}, s.RecTable)
+            Assert.Equal(New Byte() {2, &HFE, 0, &HEA, &H18, 1, 0, 1, 5, 0, 0, 0, 0, 0, 0, 0, 0}, s.RecTable)
             Assert.Equal(New Byte() {5, 6, &H90, &HD0, 3, 0}, s.Comm.Skip(18))
 
             f.ListViewRec.Items.Clear()
             f.btnUpLoad.PerformClick()
-            Assert.Equal({"07FF,1,0,01,5", "00,0,0,00,0"}, Cells(f.ListViewRec))
-            Assert.Equal({"81,0,0,103,8,1,1000", "00,0,0,105,0,0,0"}, Cells(f.ListViewSend))
+            Assert.Equal({"18EA00FE,1,0,01,5", "00,0,0,00,0"}, Cells(f.ListViewRec))
+            Assert.Equal({"81,0,0,103,8,1,1000", "0C00F003,0,0,105,0,0,0"}, Cells(f.ListViewSend))
             Assert.Equal("250000", f.ListViewComm.Items(3).SubItems(1).Text)
         End Using
     End Sub
