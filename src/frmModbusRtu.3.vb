@@ -119,6 +119,7 @@ Partial Public Class frmModbusRtu
             ' Reset before writing so the reply is stored from index 0, where the header check
             ' looks.
             inBufIndex = 0
+            mdeviceSn = ""
             moRS232.PurgeBuffer(Rs232.PurgeBuffers.TxClear)
             moRS232.Write(vOpen)
 

@@ -332,6 +332,10 @@ Partial Public Class frmModbusRtu
                 RecDataThread.Abort()
                 moRS232.Close()
             End If
+            PanelFirst.Visible = False
+            PanelCMB232.Visible = False
+            PanelCANCom.Visible = False
+            gComNum = dlgConnect.cmbCom.SelectedIndex + 1
             ConnectDevice(gComNum)
         End If
     End Sub

@@ -618,6 +618,7 @@ Partial Public Class frmModbusRtu
     Private Sub btnDownApp_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnDownApp.Click
         Me.ProgressBar1.Value = 0
         Me.PanelDownPro.Visible = True
+        Me.PanelDownPro.BringToFront()
         Me.labSn.Text = "DeviceSN:" & mdeviceSn
     End Sub
 

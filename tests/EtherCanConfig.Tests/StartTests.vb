@@ -9,6 +9,7 @@ Public Class StartTests
                    If dlg IsNot Nothing AndAlso dlg.Visible Then
                        dlg.cmbDeviceType.SelectedIndex = deviceType
                        dlg.txtIP.Text = ip
+                       dlg.cmbCom.SelectedIndex = 0
                        dlg.OK_Button.PerformClick()
                    ElseIf TypeOf f Is FrmCANet AndAlso ui.Messages.Count > 0 Then
                        f.Close()

@@ -51,11 +51,12 @@ Public Class UiDriver
     ''' <summary>
     ''' Answers the connect dialog with OK, after typing ip when one is given.
     ''' </summary>
-    Public Sub AnswerConnectDialog(Optional ByVal ip As String = Nothing)
+    Public Sub AnswerConnectDialog(Optional ByVal ip As String = Nothing, Optional ByVal com As Integer = 1)
         OnForm = Sub(f)
                      Dim dlg As dlgConnect = TryCast(f, dlgConnect)
                      If dlg Is Nothing OrElse Not dlg.Visible Then Return
                      If ip IsNot Nothing Then dlg.txtIP.Text = ip
+                     dlg.cmbCom.SelectedIndex = com - 1
                      dlg.OK_Button.PerformClick()
                  End Sub
     End Sub
