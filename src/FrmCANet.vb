@@ -55,11 +55,10 @@ Public Class FrmCANet
 
     Public Function Connect(ByVal mip As String) As Boolean
         mIPAddress = mip
-        ' Parse is outside the Try, so a malformed address string throws to the caller instead of
-        ' returning False.
-        Dim tmpIP As IPAddress = System.Net.IPAddress.Parse(mIPAddress)
-        Dim tmpEndPoint As New IPEndPoint(tmpIP, mPort)
         Try
+            ' A malformed address string makes Parse throw, and the Catch returns False.
+            Dim tmpIP As IPAddress = System.Net.IPAddress.Parse(mIPAddress)
+            Dim tmpEndPoint As New IPEndPoint(tmpIP, mPort)
             ' This constructor connects before returning and throws on failure, which the Catch
             ' turns into False. The loop below then waits up to one second for Connected.
             mTcp = New TcpClient(mIPAddress, mPort)
@@ -538,6 +537,7 @@ Public Class FrmCANet
     Private Sub ListViewCan1_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ListViewCan1.SelectedIndexChanged
         Dim lsvSelectedItems As ListView.SelectedListViewItemCollection = ListViewCan1.SelectedItems
         Dim lsiListViewItem As ListViewItem
+        If lsvSelectedItems.Count <> 1 Then Exit Sub
         For Each lsiListViewItem In lsvSelectedItems
             labComName.Text = lsiListViewItem.SubItems(0).Text
             txtComEdit.Text = lsiListViewItem.SubItems(1).Text
@@ -552,6 +552,7 @@ Public Class FrmCANet
     Private Sub ListViewComm_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ListViewComm.SelectedIndexChanged
         Dim lsvSelectedItems As ListView.SelectedListViewItemCollection = ListViewComm.SelectedItems
         Dim lsiListViewItem As ListViewItem
+        If lsvSelectedItems.Count <> 1 Then Exit Sub
         For Each lsiListViewItem In lsvSelectedItems
             labComName.Text = lsiListViewItem.SubItems(0).Text
             txtComEdit.Text = lsiListViewItem.SubItems(1).Text
@@ -560,7 +561,8 @@ Public Class FrmCANet
 
     ''' <summary>
     ''' Also fires when a selection copies a value in. The text then matches and the row keeps its
-    ''' color, so only edited rows turn UpdateColor.
+    ''' color, so only edited rows turn UpdateColor. Only a single selected row copies its value
+    ''' in, so that it is not written into other selected rows.
     ''' </summary>
     Private Sub txtComEdit_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txtComEdit.TextChanged
         Dim lsvSelectedItems As ListView.SelectedListViewItemCollection = ListViewComm.SelectedItems
@@ -600,6 +602,7 @@ Public Class FrmCANet
     Private Sub ListViewCan2_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ListViewCan2.SelectedIndexChanged
         Dim lsvSelectedItems As ListView.SelectedListViewItemCollection = ListViewCan2.SelectedItems
         Dim lsiListViewItem As ListViewItem
+        If lsvSelectedItems.Count <> 1 Then Exit Sub
         For Each lsiListViewItem In lsvSelectedItems
             labComName.Text = lsiListViewItem.SubItems(0).Text
             txtComEdit.Text = lsiListViewItem.SubItems(1).Text
@@ -608,17 +611,24 @@ Public Class FrmCANet
 
     '------download
     Private Sub btnDownLoad_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnDownLoad.Click
-        If DownLoadPara() Then
-            MsgBox("Download data Success!")
-        End If
+        Try
+            If DownLoadPara() Then
+                MsgBox("Download data Success!")
+            End If
+        Catch ex As Exception
+            ' A row that does not parse, such as an address with fewer than four parts or a part
+            ' above 255, stops the download before the final save command.
+            MsgBox("Download data Fault! " & ex.Message)
+        End Try
     End Sub
 
     Public Function DownLoadPara() As Boolean
         Dim param(200) As Byte
         Dim data(100) As String
 
-        ' Each address row must hold at least four dot-separated parts, each 0 to 255. Val turns a
-        ' blank or non-numeric part into 0.
+        ' Each address row must hold at least four dot-separated parts, each 0 to 255, or the
+        ' index or the conversion to Byte throws to btnDownLoad_Click. Val turns a blank or
+        ' non-numeric part into 0.
         data = ListViewComm.Items(0).SubItems(1).Text.Split(".")   'spilt char '.'
         Dim mValue As UInt32
         Dim i As Integer
@@ -1075,9 +1085,8 @@ Public Class FrmCANet
         Dim data(40960) As Byte
         Dim dat() As Byte
         Dim iTimeDiff As TimeSpan
-        Dim j, i As Int16
+        Dim j, i As Integer
         Dim tmpStr As String
-        Dim mFileOperator As System.IO.FileStream
         Dim iRecStartTime As Date
         OpenFileDialog1.InitialDirectory = Application.StartupPath
         OpenFileDialog1.Filter = "All files (*.bin)|*.bin"
@@ -1088,10 +1097,10 @@ Public Class FrmCANet
             Return False
         Else
             tmpStr = OpenFileDialog1.FileName
-            mFileOperator = System.IO.File.OpenRead(tmpStr)
-            j = mFileOperator.Length
-            i = mFileOperator.Read(data, 0, j)
-            mFileOperator.Close()
+            Using mFileOperator As System.IO.FileStream = System.IO.File.OpenRead(tmpStr)
+                j = mFileOperator.Length
+                i = mFileOperator.Read(data, 0, j)
+            End Using
         End If
         Dim k As Integer
 

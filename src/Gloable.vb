@@ -75,10 +75,9 @@ Module Gloable
                     Return ""
                 End If
                 rStr = strArry(i).ToUpper
-                ' Prefix match: key PORT also matches a line PORTNUM=5.
-                If rStr.StartsWith(mContent) Then
-                    ' Skips the key plus one character, the "=". Spaces around "=" are not
-                    ' removed.
+                ' The key must be followed by "=", so key PORT does not match a line PORTNUM=5.
+                If rStr.StartsWith(mContent & "=") Then
+                    ' Skips the key plus the "=". Spaces around "=" are not removed.
                     Return (strArry(i).Substring(mContent.Length + 1))
                 End If
             Next

@@ -100,6 +100,11 @@ Public Class CanetTests
             f.btnUpLoad.PerformClick()
             Assert.Equal("10.1.2.3", Values(f.ListViewComm)(0).Replace(" ", ""))
             Assert.Equal({"4002", "250000", "1", "2"}, Values(f.ListViewCan2))
+            f.ListViewComm.Items(0).Selected = False
+            f.ListViewComm.Items(1).Selected = True
+            f.txtComEdit.Text = "255.255.0"
+            f.btnDownLoad.PerformClick()
+            Assert.StartsWith("Download data Fault!", ui.Messages(3))
         End Using
     End Sub
 
@@ -124,7 +129,7 @@ Public Class CanetTests
     <Fact>
     Public Sub FirmwareUpdateLoadsTheFileIntoTheDevice()
         Using s As New CanetStub(Ip, 1, "CN123456789"), ui As New UiDriver
-            Dim data(299) As Byte
+            Dim data(32799) As Byte
             Call New Random(3).NextBytes(data)
             File.WriteAllBytes(ui.TempFile(".bin"), data)
             Dim f = Open()
