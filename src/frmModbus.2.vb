@@ -14,9 +14,9 @@ Partial Public Class frmModbus
 
         mIPAddress = mip
         Dim rmEndPoint As System.Net.IPEndPoint
-        Dim rmIPAddress As System.Net.IPAddress = System.Net.IPAddress.Parse(mIPAddress)
-        rmEndPoint = New System.Net.IPEndPoint(rmIPAddress, mPort)
         Try
+            Dim rmIPAddress As System.Net.IPAddress = System.Net.IPAddress.Parse(mIPAddress)
+            rmEndPoint = New System.Net.IPEndPoint(rmIPAddress, mPort)
             mTcp = New TcpClient(mIPAddress, mPort)
             Dim mtime As System.DateTime = Now
             ' The TcpClient constructor already connects synchronously. This loop waits at most
@@ -209,7 +209,8 @@ Partial Public Class frmModbus
                                     Case &H6
                                         fromzero = fromzero + 1
                                         ' The baud is little-endian. Bytes 20 A1 07 00 give
-                                        ' &H7A120 = 500000, which is shown as "7A120".
+                                        ' &H7A120 = 500000, which is shown in decimal, as
+                                        ' btnSetBase's Val reads it back.
                                         longbaud = readBuffer(fromzero + 3)
                                         longbaud = longbaud * 256 + readBuffer(fromzero + 2)
                                         longbaud = longbaud * 256 + readBuffer(fromzero + 1)
@@ -241,7 +242,7 @@ Partial Public Class frmModbus
             txtIP.Text = strip
             txtMask.Text = strmask
             txtGateWay.Text = strgateway
-            txtCanBaud.Text = Hex(longbaud)
+            txtCanBaud.Text = longbaud.ToString
 
         End If
 

@@ -171,17 +171,19 @@ Partial Public Class frmModbus
         wtmp(11) = 0
         wtmp(12) = 2
 
+        ' RecOK is cleared first so that an earlier reply is not taken as the answer.
+        RecOK = False
         SendData(wtmp, 0, 13)
         startTime = Now()
 
-        ' This polls RecOK every 9 ms. After 4 s the socket is closed and the loop stops.
+        ' This polls RecOK every 9 ms. After 4 s the socket is closed and nothing is parsed.
         Do
             Threading.Thread.Sleep(9)
             endTime = Now() - startTime
             If RecOK Then Exit Do
             If endTime.TotalMilliseconds > 4000 Then
                 mTcp.Client.Close()
-                Exit Do
+                Exit Sub
             End If
         Loop
         ta = ""
@@ -253,7 +255,7 @@ Partial Public Class frmModbus
     Public Function MapValueToStr(ByVal mLen As Integer, ByVal rbuf() As Byte, ByVal start As Short) As String
         Dim s As String = ""
         Dim PortS As String = ""
-        Dim tp, k As Integer
+        Dim tp, k, idStart As Integer
         tp = start
         ' This limits mLen to the number of whole entries left in rbuf, so a bad count byte cannot
         ' read past the end.
@@ -261,18 +263,20 @@ Partial Public Class frmModbus
             mLen = Math.Max(0, (rbuf.Length - start) \ 8)
         End If
         For k = 0 To mLen - 1
-            ' The 4-byte ID is printed high byte first. Any of the upper three bytes equal to 00
-            ' is left out, but the low byte is always printed, so ID 0x123 shows as "0123".
+            ' The 4-byte ID is printed high byte first. Leading 00 bytes of the upper three are
+            ' left out, but the low byte is always printed, so ID 0x123 shows as "0123" and
+            ' 0x18EA00FE as "18EA00FE".
+            idStart = s.Length
             PortS = myHex(rbuf(tp + 3))
-            If (PortS <> "00") Then
+            If (PortS <> "00" Or s.Length > idStart) Then
                 s = s + PortS
             End If
             PortS = myHex(rbuf(tp + 2))
-            If (PortS <> "00") Then
+            If (PortS <> "00" Or s.Length > idStart) Then
                 s = s + PortS
             End If
             PortS = myHex(rbuf(tp + 1))
-            If (PortS <> "00") Then
+            If (PortS <> "00" Or s.Length > idStart) Then
                 s = s + PortS
             End If
             s = s & myHex(rbuf(tp)) & ","
@@ -281,7 +285,8 @@ Partial Public Class frmModbus
             tp = tp + 1
             s = s & (Str(rbuf(tp))) & ","
             tp = tp + 1
-            s = s & (Str(rbuf(tp))) & ","
+            ' The third field is hex, as GetMapValue reads it.
+            s = s & myHex(rbuf(tp)) & ","
             tp = tp + 1
             s = s & (Str(rbuf(tp)))
             If (k < mLen - 1) Then
@@ -321,6 +326,7 @@ Partial Public Class frmModbus
         wtmp(11) = 0
         wtmp(12) = 3
 
+        RecOK = False
         SendData(wtmp, 0, 13)
         startTime = Now()
 
@@ -330,7 +336,7 @@ Partial Public Class frmModbus
             If RecOK Then Exit Do
             If endTime.TotalMilliseconds > 4000 Then
                 mTcp.Client.Close()
-                Exit Do
+                Exit Sub
             End If
         Loop
         ta = ""
@@ -447,7 +453,8 @@ Partial Public Class frmModbus
         Dim tp As Integer
         Dim mtemp() As String
         tp = start
-        sTemp = strTemp.Split(vbLf)
+        ' Line breaks at the end of the text are dropped, so it does not end in an empty line.
+        sTemp = strTemp.TrimEnd(vbCr, vbLf).Split(vbLf)
         ' More than 32 lines is rejected. The count must also fit the single count byte at
         ' mBuf(start).
         If sTemp.Length > 32 Then
@@ -458,8 +465,8 @@ Partial Public Class frmModbus
         mBuf(tp) = sTemp.Length
         Try
             For i As Integer = 0 To sTemp.Length - 1
-                ' An empty line, such as the one after a trailing line break at the end of the
-                ' file, makes Substring(-1) throw, so the whole table is rejected with 0.
+                ' An empty line left inside the text makes Substring(-1) throw, so the whole table
+                ' is rejected with 0.
                 If sTemp(i).Substring(sTemp(i).Length - 1) = vbCr Then
                     sTemp(i) = sTemp(i).Substring(0, sTemp(i).Length - 1)
                 End If
@@ -568,15 +575,16 @@ Partial Public Class frmModbus
         Dim tp As Integer
         Dim mtemp() As String
         tp = start
-        sTemp = strTemp.Split(vbLf)
+        ' Line breaks at the end of the text are dropped, so it does not end in an empty line.
+        sTemp = strTemp.TrimEnd(vbCr, vbLf).Split(vbLf)
         If sTemp.Length > 32 Then
             Return 0
         End If
         mBuf(tp) = sTemp.Length
         Try
             For i As Integer = 0 To sTemp.Length - 1
-                ' An empty line, such as the one after a trailing line break at the end of the
-                ' file, makes Substring(-1) throw, so the whole table is rejected with 0.
+                ' An empty line left inside the text makes Substring(-1) throw, so the whole table
+                ' is rejected with 0.
                 If sTemp(i).Substring(sTemp(i).Length - 1) = vbCr Then
                     sTemp(i) = sTemp(i).Substring(0, sTemp(i).Length - 1)
                 End If
@@ -650,7 +658,7 @@ Partial Public Class frmModbus
     ''' </summary>
     Public Function MapValueToStr2(ByVal mLen As Integer, ByVal rbuf() As Byte, ByVal start As Short) As String
         Dim s As String = ""
-        Dim tp, k As Integer
+        Dim tp, k, idStart As Integer
         tp = start
         Dim PortS As String = ""
         ' This limits mLen to the number of whole 11-byte entries left in rbuf.
@@ -658,16 +666,18 @@ Partial Public Class frmModbus
             mLen = Math.Max(0, (rbuf.Length - start) \ 11)
         End If
         For k = 0 To mLen - 1
+            ' As in MapValueToStr, only leading 00 bytes of the ID are left out.
+            idStart = s.Length
             PortS = myHex(rbuf(tp + 3))
-            If (PortS <> "00") Then
+            If (PortS <> "00" Or s.Length > idStart) Then
                 s = s + PortS
             End If
             PortS = myHex(rbuf(tp + 2))
-            If (PortS <> "00") Then
+            If (PortS <> "00" Or s.Length > idStart) Then
                 s = s + PortS
             End If
             PortS = myHex(rbuf(tp + 1))
-            If (PortS <> "00") Then
+            If (PortS <> "00" Or s.Length > idStart) Then
                 s = s + PortS
             End If
             s = s & myHex(rbuf(tp)) & ","
@@ -676,7 +686,8 @@ Partial Public Class frmModbus
             tp = tp + 1
             s = s & (Str(rbuf(tp))) & ","
             tp = tp + 1
-            s = s & (Str(rbuf(tp))) & ","
+            ' The third field is hex with 256 added, as GetMapValue2 reads it.
+            s = s & "1" & myHex(rbuf(tp)) & ","
             tp = tp + 1
             s = s & (Str(rbuf(tp))) & ","
             tp = tp + 1

@@ -77,7 +77,9 @@ Partial Public Class frmModbus
 
     Private Sub ListViewComm_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ListViewComm.SelectedIndexChanged
 
-        ' When several rows are selected, the last one fills the editor.
+        ' Only a single selected row fills the editor. With several, the editor's change handler
+        ' would copy the first row's value into the others.
+        If ListViewComm.SelectedItems.Count <> 1 Then Exit Sub
         For Each item As ListViewItem In ListViewComm.SelectedItems
             labComName.Text = item.SubItems(0).Text
             txtComEdit.Text = item.SubItems(1).Text
@@ -317,7 +319,7 @@ Partial Public Class frmModbus
     End Function
 
     ''' <summary>
-    ''' Each transmit entry is 10 bytes: a 4-byte CAN ID, then Format, Type, MCUAdder, Len and
+    ''' Each transmit entry is 11 bytes: a 4-byte CAN ID, then Format, Type, MCUAdder, Len and
     ''' Trace, and a 2-byte time. It returns the time text of the last entry, or "" when mLen is 0.
     ''' </summary>
     Function MapValueToSend(ByVal mLen As Integer, ByVal rbuf() As Byte, ByVal start As Int16) As String
@@ -379,8 +381,11 @@ Partial Public Class frmModbus
 
 
     Private Sub ListViewSend_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ListViewSend.SelectedIndexChanged
-        ' Filling the editors raises their change events, which write the same values back.
-        ' Because those handlers compare old and new text, just selecting a row does not mark it.
+        ' Filling the editors raises their change events, which write the same values back to every
+        ' selected row. Because those handlers compare old and new text, just selecting a row does
+        ' not mark it, and only a single selected row fills the editors, so that the first row's
+        ' values are not copied into the others.
+        If ListViewSend.SelectedItems.Count <> 1 Then Exit Sub
         For Each item As ListViewItem In ListViewSend.SelectedItems
             labSendGroup.Text = item.SubItems(0).Text
             txtSendID.Text = item.SubItems(1).Text
@@ -398,6 +403,7 @@ Partial Public Class frmModbus
     End Sub
 
     Private Sub ListViewRec_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ListViewRec.SelectedIndexChanged
+        If ListViewRec.SelectedItems.Count <> 1 Then Exit Sub
         For Each item As ListViewItem In ListViewRec.SelectedItems
             labRecGroup.Text = item.SubItems(0).Text
             txtRecID.Text = item.SubItems(1).Text

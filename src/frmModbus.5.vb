@@ -480,14 +480,14 @@ Partial Public Class frmModbus
     OpenFileDialog1.FilterIndex = 2
     OpenFileDialog1.RestoreDirectory = True
     OpenFileDialog1.FileName = ""
-    Dim len As Int16
+    Dim len As Integer
     If (OpenFileDialog1.ShowDialog = System.Windows.Forms.DialogResult.OK) Then
       Dim mFileName As String = OpenFileDialog1.FileName
-      Dim mFileStream As System.IO.FileStream = System.IO.File.OpenRead(mFileName)
-      Dim icount As Int16
-      len = mFileStream.Length
-      icount = mFileStream.Read(buffer, 0, len)
-      mFileStream.Close()
+      Using mFileStream As System.IO.FileStream = System.IO.File.OpenRead(mFileName)
+        Dim icount As Integer
+        len = mFileStream.Length
+        icount = mFileStream.Read(buffer, 0, len)
+      End Using
     Else
       Return False
     End If

@@ -111,7 +111,11 @@ Public Class ModbusTests
             Assert.Equal({"18EA00FE,1,0,01,5", "0,0,0,0,0"}, Cells(f.ListViewRec))
             f.TreeViewDevices.SelectedNode = f.TreeViewDevices.Nodes("1").Nodes(2)
             f.btnSendAdd.PerformClick()
+            f.ListViewSend.Items(0).Selected = True
             f.ListViewSend.Items(1).Selected = True
+            Assert.Equal({"81,0,0,103,8,1,1000", "0,0,0,100,0,0,0"}, Cells(f.ListViewSend))
+            Assert.NotEqual(Drawing.Color.Red, f.ListViewSend.Items(1).BackColor)
+            f.ListViewSend.Items(0).Selected = False
             f.txtSendID.Text = "0C00F003"
             f.txtSendAddr.Text = "105"
             f.TreeViewDevices.SelectedNode = f.TreeViewDevices.Nodes("1").Nodes(0)
@@ -168,7 +172,7 @@ Public Class ModbusTests
     <Fact>
     Public Sub FirmwareUpdateLoadsTheFileIntoTheDevice()
         Using s = Stub(1), ui As New UiDriver
-            Dim data(299) As Byte
+            Dim data(32799) As Byte
             Call New Random(7).NextBytes(data)
             File.WriteAllBytes(ui.TempFile(".bin"), data)
             Dim f = Open()
@@ -183,14 +187,18 @@ Public Class ModbusTests
     <Fact>
     Public Sub MapTablesShownInTheListsParseBackToTheSameBytes()
         Using f As New frmModbus
-            Dim rec As Byte() = {2, &H23, 1, 0, 0, 1, 0, 1, 5, &H78, &H56, &H34, &H12, 1, 1, &H10, 4}
-            Dim send As Byte() = {2, &H81, 0, 0, 0, 0, 0, 3, 8, 1, &HE8, 3, 0, 7, 0, 0, 1, 1, &H7F, 2, 0, 5, 0}
+            Dim rec As Byte() = {2, &H23, 1, 0, 0, 1, 0, 1, 5, &H78, 0, &H34, &H12, 1, 1, &H10, 4}
+            Dim send As Byte() = {2, &H81, 0, 0, 0, 0, 0, 3, 8, 1, &HE8, 3, 0, 7, 0, 5, 1, 1, &H7F, 2, 0, 5, 0}
             f.MapValueToRec(2, rec, 1)
             f.MapValueToSend(2, send, 1)
             Dim buf(400) As Byte
             Assert.Equal(rec.Length, f.GetMapValue(f.listRecToStr(), buf, 0))
             Assert.Equal(rec, buf.Take(rec.Length))
             Assert.Equal(send.Length, f.GetMapValue2(f.listSendToStr(), buf, 0))
+            Assert.Equal(send, buf.Take(send.Length))
+            Assert.Equal(rec.Length, f.GetMapValue(f.MapValueToStr(2, rec, 1), buf, 0))
+            Assert.Equal(rec, buf.Take(rec.Length))
+            Assert.Equal(send.Length, f.GetMapValue2(f.MapValueToStr2(2, send, 1), buf, 0))
             Assert.Equal(send, buf.Take(send.Length))
         End Using
     End Sub
@@ -201,7 +209,8 @@ Public Class ModbusTests
             Dim buf(400) As Byte
             Assert.Equal(0, f.GetMapValue("XYZ,1,0,01,5", buf, 0))
             Assert.Equal(0, f.GetMapValue("123,1,0,01", buf, 0))
-            Assert.Equal(0, f.GetMapValue("123,1,0,01,5" & vbCrLf, buf, 0))
+            Assert.Equal(9, f.GetMapValue("123,1,0,01,5" & vbCrLf, buf, 0))
+            Assert.Equal(0, f.GetMapValue("123,1,0,01,5" & vbCrLf & vbCrLf & "123,1,0,01,5", buf, 0))
             Assert.Equal(0, f.GetMapValue2("81,0,0,0FF,8,1,1000", buf, 0))
             Dim lines As String = String.Join(vbCrLf, Enumerable.Repeat("123,1,0,01,5", 33))
             Assert.Equal(0, f.GetMapValue(lines, buf, 0))
@@ -213,7 +222,7 @@ Public Class ModbusTests
     Public Sub ReadINIFindsSectionAndKeyInAnyCaseAndGivesEmptyOtherwise()
         Dim path As String = IO.Path.GetTempFileName()
         Try
-            File.WriteAllText(path, "[Setting]" & vbCrLf & "IP=Dev.Local" & vbCrLf & "[Other]" & vbCrLf & "Mask=255" & vbCrLf)
+            File.WriteAllText(path, "[Setting]" & vbCrLf & "IP Address=10.0.0.1" & vbCrLf & "IP=Dev.Local" & vbCrLf & "[Other]" & vbCrLf & "Mask=255" & vbCrLf)
             Assert.Equal("Dev.Local", Gloable.ReadINI(path, "setting", "ip"))
             Assert.Equal("255", Gloable.ReadINI(path, "OTHER", "MASK"))
             Assert.Equal("", Gloable.ReadINI(path, "Setting", "Mask"))
