@@ -10,7 +10,7 @@ Partial Public Class frmModbusRtu
     ''' </summary>
     Public Function downApp() As Boolean
         Dim vBuf(40960) As Byte
-        Dim length As Int16
+        Dim length As Integer
 
         OpenFileDialog1.InitialDirectory = Application.StartupPath
         OpenFileDialog1.Filter = "All files (*.bin)|*.bin"
@@ -19,11 +19,11 @@ Partial Public Class frmModbusRtu
         OpenFileDialog1.FileName = ""
         If OpenFileDialog1.ShowDialog() = Windows.Forms.DialogResult.OK Then
             Dim mFileName = OpenFileDialog1.FileName   '存放选择的文件路径
-            Dim org As System.IO.FileStream = System.IO.File.OpenRead(mFileName)
-            ' length is an Int16, so the image must be no larger than 32767 bytes.
-            length = org.Length
-            Dim size As Int16 = org.Read(vBuf, 0, length)
-            org.Close()
+            ' The image must fit vBuf, 40961 bytes.
+            Using org As System.IO.FileStream = System.IO.File.OpenRead(mFileName)
+                length = org.Length
+                Dim size As Integer = org.Read(vBuf, 0, length)
+            End Using
         Else
             Return False
         End If
@@ -629,13 +629,14 @@ Partial Public Class frmModbusRtu
     Private Sub txtSendSign_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txtSendSign.TextChanged
         Dim tmp() As String, i As Integer, cnt As Byte
         ' Tokens are read from the right, so the last token goes to mCFG(10). This matches the
-        ' most-significant-first display. Only four tokens fit before the filter mode byte at 14.
-        ' With fewer tokens, the higher bytes keep their old values.
+        ' most-significant-first display. Only four tokens fit before the filter mode byte at 14,
+        ' so a fifth counts as a bad token. With fewer tokens, the higher bytes keep their old
+        ' values.
         tmp = txtSendSign.Text.ToUpper.Trim(" "c).Split(" "c)
         cnt = 0
         For i = 0 To tmp.Length - 1
             ' On a bad token, the bytes already parsed from the right stay written.
-            If CHKdat(tmp(tmp.Length - 1 - i)) Then
+            If i < 4 AndAlso CHKdat(tmp(tmp.Length - 1 - i)) Then
                 mCFG(10 + i) = HexToDec(tmp(tmp.Length - 1 - i))
                 cnt = cnt + 1
             Else
@@ -659,7 +660,7 @@ Partial Public Class frmModbusRtu
         tmp = txtFilterMask.Text.ToUpper.Trim(" "c).Split(" "c)
         cnt = 0
         For i = 0 To tmp.Length - 1
-            If CHKdat(tmp(tmp.Length - 1 - i)) Then
+            If i < 4 AndAlso CHKdat(tmp(tmp.Length - 1 - i)) Then
                 mCFG(16 + i) = HexToDec(tmp(tmp.Length - 1 - i))
                 cnt = cnt + 1
             Else
@@ -675,7 +676,7 @@ Partial Public Class frmModbusRtu
         tmp = txtFilterID.Text.ToUpper.Trim(" "c).Split(" "c)
         cnt = 0
         For i = 0 To tmp.Length - 1
-            If CHKdat(tmp(tmp.Length - 1 - i)) Then
+            If i < 4 AndAlso CHKdat(tmp(tmp.Length - 1 - i)) Then
                 mCFG(20 + i) = HexToDec(tmp(tmp.Length - 1 - i))
                 cnt = cnt + 1
             Else

@@ -58,9 +58,9 @@ Partial Public Class frmModbusRtu
         Dim i As Integer
         Dim checktemp As String = ""
 
-        ' Compares the first ten bytes with the ten-character "CONFIG_ACK". RecOK is only set
-        ' here, never cleared.
-        If inBufIndex > 0 Then
+        ' Compares the first ten bytes with the ten-character "CONFIG_ACK", once all ten have
+        ' arrived. RecOK is only set here, never cleared.
+        If inBufIndex >= 10 Then
 
             checktemp = ""
             For i = 0 To 9

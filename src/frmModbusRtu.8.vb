@@ -10,17 +10,19 @@ Partial Public Class frmModbusRtu
         Dim thisItem As ListViewItem
         Dim baudnum, bustypenum As Integer
         Dim preItemText As String
+        ' Refilling the list clears the selection first; that writes nothing into the row.
+        If cmbComm.SelectedIndex < 0 Then Exit Sub
         For Each thisItem In ListViewComm.SelectedItems
             If thisItem.SubItems(0).Text = "RS233/485 Baud" Then
-                baudnum = cmbComm.SelectedIndex.ToString
-                thisItem.SubItems(1).Text = cmbComm.SelectedIndex.ToString
-                If baudnum <> thisItem.SubItems(1).Text Then
+                preItemText = thisItem.SubItems(1).Text
+                thisItem.SubItems(1).Text = cmbComm.Text
+                If preItemText <> thisItem.SubItems(1).Text Then
                     thisItem.BackColor = UpdateColor
                 End If
             ElseIf thisItem.SubItems(0).Text = "CAN Baudrate" Then
-                bustypenum = cmbComm.SelectedIndex.ToString
-                thisItem.SubItems(1).Text = cmbComm.SelectedIndex.ToString
-                If bustypenum <> thisItem.SubItems(1).Text Then
+                preItemText = thisItem.SubItems(1).Text
+                thisItem.SubItems(1).Text = cmbComm.Text
+                If preItemText <> thisItem.SubItems(1).Text Then
                     thisItem.BackColor = UpdateColor
                 End If
             Else
@@ -41,7 +43,7 @@ Partial Public Class frmModbusRtu
         Dim PackNum As UInt16
         Dim CheckBeginPack As Byte
         Dim PackDataLen As Byte
-        Dim flen As Short
+        Dim flen As Integer
         Dim binfilelen As Long
         Dim i As Integer
 
@@ -53,11 +55,10 @@ Partial Public Class frmModbusRtu
         If OpenFileDialog1.ShowDialog = DialogResult.OK Then
             Dim strfilepath As String
             Dim mfilebin As IO.FileStream
-            Dim coun As Short
+            Dim coun As Integer
             strfilepath = OpenFileDialog1.FileName
             mfilebin = File.OpenRead(strfilepath)
-            ' flen is a Short, so the image must stay at or below 32767 bytes; mBinFile holds
-            ' 40961.
+            ' The image must fit mBinFile, 40961 bytes.
             flen = mfilebin.Length
             coun = mfilebin.Read(mBinFile, 0, flen)
             mfilebin.Close()
@@ -77,6 +78,7 @@ Partial Public Class frmModbusRtu
         TXBUFFER(6) = 0
         TXBUFFER(7) = 0
         inBufIndex = 0
+        mdeviceSn = ""
 
         moRS232.PurgeBuffer(Rs232.PurgeBuffers.TxClear)
         moRS232.Write(TXBUFFER)
@@ -220,6 +222,8 @@ loop3:
         ReDim TXBUFFER(7)
         TXBUFFER(0) = RS232_CFG_LEN_VER201
         TXBUFFER(1) = 4
+        ' Command 2 divided binfilelen down to 0, so it is set again to the image length.
+        binfilelen = flen
         TXBUFFER(2) = binfilelen Mod 256
         binfilelen \= 256
         TXBUFFER(3) = binfilelen Mod 256
@@ -311,8 +315,9 @@ loop3:
         Labstate.BackColor = Color.Yellow
         ' 0x7F is the bootloader's baud-rate sync byte; it answers 0x79, ACK.
         ms(0) = &H7F
-        SendBinData(ms, 1, 1)
-        Labstate.Text = "Connect ok"
+        If SendBinData(ms, 1, 1) = 1 Then
+            Labstate.Text = "Connect ok"
+        End If
     End Sub
     Private Function SendBinData(ByRef TXBUFFER As Byte(), ByVal TXLEN As Long, ByVal RXLEN As Integer) As Integer
         Dim i As Long
@@ -432,12 +437,17 @@ loop3:
         ' complement so their XOR is 0xFF.
         ms(0) = &H43
         ms(1) = &HBC
-        SendBinData(ms, 2, 1)
+        Dim mAck As Integer = SendBinData(ms, 2, 1)
 
-        ' 0xFF followed by checksum 0x00 requests a global erase.
+        ' 0xFF followed by checksum 0x00 requests a global erase. Nothing is written unless both
+        ' the command and the erase are acknowledged.
         ms(0) = &HFF
         ms(1) = 0
-        SendBinData(ms, 2, 1)
+        If mAck <> 1 OrElse SendBinData(ms, 2, 1) <> 1 Then
+            MsgBox("Earse flash error")
+            Labstate.BackColor = Color.Red
+            Exit Sub
+        End If
         Labstate.Text = "Earse flash ok"
 
         Dim pag, Count As Long
@@ -454,9 +464,9 @@ loop3:
 
             ReDim TXBUFF(5)
             TXBUFF(0) = &H8
-            ' The address bytes are 0x08, pag/65536 rounded, pag mod 256 and 0, giving 0x08000000
-            ' + 256*pag while pag stays below 256; pag 3 sends 08 00 03 00 with checksum 0x0B.
-            TXBUFF(1) = (pag / 256 / 256)
+            ' The address bytes are 0x08, pag \ 256, pag mod 256 and 0, giving 0x08000000 +
+            ' 256*pag; pag 3 sends 08 00 03 00 with checksum 0x0B.
+            TXBUFF(1) = pag \ 256
             TXBUFF(2) = pag Mod 256
             TXBUFF(3) = &H0
             TXBUFF(4) = Crccalc(TXBUFF, 4)
@@ -477,10 +487,9 @@ loop3:
                 mCrc = mCrc Xor ms(0)
             Next Count
             ms(0) = mCrc
-            SendBinData(ms, 1, 1)
-            ' Recvbuff(0) holds the reply to the checksum; anything but ACK stops the write and
-            ' turns Labstate red.
-            If Recvbuff(0) <> &H79 Then
+            ' Anything but an ACK to the checksum, a time-out included, stops the write and turns
+            ' Labstate red.
+            If SendBinData(ms, 1, 1) <> 1 Then
                 MsgBox("Write flash error")
                 Labstate.BackColor = Color.Red
                 Exit Sub
