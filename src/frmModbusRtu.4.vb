@@ -121,7 +121,8 @@ Partial Public Class frmModbusRtu
             txtIP.Text = recStr1
             txtMask.Text = recStr2
             txtGateWay.Text = recStr3
-            txtCanBaud.Text = Hex(NowBaud)
+            ' Shown in decimal, as btnSetBase's Val reads it back.
+            txtCanBaud.Text = NowBaud.ToString
         End If
 
     End Sub
@@ -305,6 +306,9 @@ Partial Public Class frmModbusRtu
         ' Function code 2 reads the receive map; the reply holds the entry count at index 14 and
         ' the entries from index 15.
         a(FILTERNUM) = 2
+        ' RecOK is cleared first so that an earlier reply is not taken as the answer, and nothing
+        ' is parsed after a time-out.
+        RecOK = False
         SendData(a, 0, 13)
 
         nowtime = Now
@@ -316,7 +320,7 @@ Partial Public Class frmModbusRtu
 
                 mTcp.Client.Close()
 
-                Exit Do
+                Exit Sub
             End If
         Loop
 
@@ -376,7 +380,7 @@ Partial Public Class frmModbusRtu
 
     End Sub
     Public Function MapValueToStr(ByVal mLen As Int32, ByVal rbuf() As Byte, ByVal start As Int16) As String
-        Dim re_ptr As Int32
+        Dim re_ptr, idStart As Int32
         Dim tempStr As String
         Dim tempCh As String
         tempStr = ""
@@ -385,22 +389,24 @@ Partial Public Class frmModbusRtu
 
         ' Each entry takes eight bytes: the ID low byte first, then four single-byte fields.
         For i As Int32 = 0 To mLen - 1
-            ' An upper ID byte equal to 00 is left out wherever it sits; the lowest byte is always
-            ' printed, so ID 5 reads "05".
+            ' Leading upper ID bytes equal to 00 are left out; the lowest byte is always printed,
+            ' so ID 5 reads "05" and 0x10005 reads "010005".
+            idStart = tempStr.Length
             tempCh = myHex(rbuf(re_ptr + 3))
-            If tempCh <> "00" Then tempStr = tempStr & tempCh
+            If tempCh <> "00" Or tempStr.Length > idStart Then tempStr = tempStr & tempCh
             tempCh = myHex(rbuf(re_ptr + 2))
-            If tempCh <> "00" Then tempStr = tempStr & tempCh
+            If tempCh <> "00" Or tempStr.Length > idStart Then tempStr = tempStr & tempCh
             tempCh = myHex(rbuf(re_ptr + 1))
-            If tempCh <> "00" Then tempStr = tempStr & tempCh
+            If tempCh <> "00" Or tempStr.Length > idStart Then tempStr = tempStr & tempCh
             tempStr = tempStr & myHex(rbuf(re_ptr)) & ","
             re_ptr = re_ptr + 4
-            ' The four remaining bytes are printed in decimal with Str, each with a leading space.
+            ' The remaining bytes are printed in decimal with Str, each with a leading space, but
+            ' the third in hex, as GetMapValue reads it.
             tempStr = tempStr & Str(rbuf(re_ptr)) & ","
             re_ptr += 1
             tempStr = tempStr & Str(rbuf(re_ptr)) & ","
             re_ptr += 1
-            tempStr = tempStr & Str(rbuf(re_ptr)) & ","
+            tempStr = tempStr & myHex(rbuf(re_ptr)) & ","
             re_ptr += 1
             tempStr = tempStr & Str(rbuf(re_ptr))
             ' No line break after the last entry, so the text can go back through GetMapValue
@@ -440,6 +446,7 @@ Partial Public Class frmModbusRtu
         a(11) = 0
         ' Function code 3 reads the send map, decoded by MapValueToStr2 from index 15.
         a(FILTERNUM) = 3
+        RecOK = False
         SendData(a, 0, 13)
 
         nowtime = Now
@@ -451,7 +458,7 @@ Partial Public Class frmModbusRtu
 
                 mTcp.Client.Close()
 
-                Exit Do
+                Exit Sub
             End If
         Loop
 
@@ -562,8 +569,9 @@ Partial Public Class frmModbusRtu
 
         fangde_add = start
         ' Each line is one entry "ID,d1,d2,h3,d4": the ID and the fourth field in hex, the others
-        ' in decimal. Lines are split on LF, and at most 32 are accepted.
-        charA = strTemp.Split(vbLf)
+        ' in decimal. Lines are split on LF, and at most 32 are accepted. Line breaks at the end of
+        ' the text are dropped first, so a file that ends in one reads like one that does not.
+        charA = strTemp.TrimEnd(vbCr, vbLf).Split(vbLf)
         If charA.Length > 32 Then
             Return 0
         End If
@@ -572,8 +580,8 @@ Partial Public Class frmModbusRtu
         mBuf(fangde_add) = charA.Length
         Try
             For i = 0 To charA.Length - 1
-                ' A text ending in a line break leaves an empty last element, and Substring(-1) on
-                ' it throws, so the catch returns 0 and the whole map is rejected.
+                ' An empty line left inside the text makes Substring(-1) throw, so the catch returns
+                ' 0 and the whole map is rejected.
                 If charA(i).Substring(charA(i).Length - 1) = vbCr Then charA(i) = charA(i).Substring(0, charA(i).Length - 1)
             Next
             fangde_add += 1

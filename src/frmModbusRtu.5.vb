@@ -16,7 +16,8 @@ Partial Public Class frmModbusRtu
         Dim arrpath() As String
         Dim sLen As Integer
         ix = start
-        msg = strTemp.Split(vbLf)
+        ' Line breaks at the end of the text are dropped, so it does not end in an empty line.
+        msg = strTemp.TrimEnd(vbCr, vbLf).Split(vbLf)
         sLen = msg.Length
         If msg.Length > 32 Then
             Return CType(0, Object)
@@ -106,26 +107,28 @@ Partial Public Class frmModbusRtu
     ''' when the text is read back.
     ''' </summary>
     Function MapValueToStr2(ByVal mLen As Integer, ByVal rbuf() As Byte, ByVal start As Short) As String
-        Dim i As Integer, ix As Integer
+        Dim i As Integer, ix As Integer, idStart As Integer
         Dim sc As String
 
         MapValueToStr2 = ""
         ix = start
         sc = ""
         For i = 0 To CInt(mLen - 1)
+            idStart = MapValueToStr2.Length
             sc = myHex(rbuf(ix + 3))
-            ' Upper ID bytes whose text is "00" are left out. The byte at ix is always written.
-            If sc <> "00" Then
+            ' Leading upper ID bytes whose text is "00" are left out. The byte at ix is always
+            ' written.
+            If sc <> "00" Or MapValueToStr2.Length > idStart Then
                 MapValueToStr2 = MapValueToStr2 & sc
             End If
 
             sc = myHex(rbuf(ix + 2))
-            If sc <> "00" Then
+            If sc <> "00" Or MapValueToStr2.Length > idStart Then
                 MapValueToStr2 = MapValueToStr2 & sc
             End If
 
             sc = myHex(rbuf(ix + 1))
-            If sc <> "00" Then
+            If sc <> "00" Or MapValueToStr2.Length > idStart Then
                 MapValueToStr2 = MapValueToStr2 & sc
             End If
             MapValueToStr2 = MapValueToStr2 & myHex(rbuf(ix)) & ","
@@ -137,7 +140,8 @@ Partial Public Class frmModbusRtu
             MapValueToStr2 = MapValueToStr2 & Str(rbuf(ix)) & ","
             ix = ix + 1
 
-            MapValueToStr2 = MapValueToStr2 & Str(rbuf(ix)) & ","
+            ' Field 3 is hex with 256 added, as GetMapValue2 reads it.
+            MapValueToStr2 = MapValueToStr2 & "1" & myHex(rbuf(ix)) & ","
             ix = ix + 1
 
             MapValueToStr2 = MapValueToStr2 & Str(rbuf(ix)) & ","
@@ -404,8 +408,8 @@ Partial Public Class frmModbusRtu
                 cmbComm.Items.Clear()
                 cmbComm.Items.Add("115200")
                 cmbComm.Items.Add("57600")
-                cmbComm.Items.Add("5600")
-                cmbComm.Items.Add("4300")
+                cmbComm.Items.Add("56000")
+                cmbComm.Items.Add("43000")
                 cmbComm.Items.Add("38400")
                 cmbComm.Items.Add("19200")
                 cmbComm.Items.Add("9600")
@@ -413,10 +417,9 @@ Partial Public Class frmModbusRtu
                 cmbComm.Items.Add("2400")
                 cmbComm.Items.Add("1200")
                 cmbComm.Items.Add("600")
-                ' The value text is used as an index into the list just filled, not as a rate. The
-                ' order of the Add calls sets its meaning, and the text must convert to a whole
-                ' number in range.
-                cmbComm.SelectedIndex = CInt(LVI.SubItems(1).Text)
+                ' The value text is the rate, as Upload and Download keep it. A rate that is not in
+                ' the list, or the blank of a new row, selects nothing.
+                cmbComm.SelectedIndex = cmbComm.Items.IndexOf(Trim(LVI.SubItems(1).Text))
             ElseIf LVI.SubItems(0).Text = "CAN Baudrate" Then
                 cmbComm.Visible = True
                 cmbComm.Items.Clear()
@@ -431,7 +434,7 @@ Partial Public Class frmModbusRtu
                 cmbComm.Items.Add("10")
                 cmbComm.Items.Add("5")
 
-                cmbComm.SelectedIndex = CInt(LVI.SubItems(1).Text)
+                cmbComm.SelectedIndex = cmbComm.Items.IndexOf(Trim(LVI.SubItems(1).Text))
             Else
                 labComName.Text = LVI.SubItems(0).Text
                 txtComEdit.Visible = True
@@ -639,17 +642,18 @@ Partial Public Class frmModbusRtu
             MapValueToRec = ""
             sc = myHex(rbuf(ix + 3))
 
-            If sc <> "00" Then
+            ' Only leading 00 bytes of the ID are left out.
+            If sc <> "00" Or MapValueToRec <> "" Then
                 MapValueToRec = MapValueToRec & sc
             End If
 
             sc = myHex(rbuf(ix + 2))
-            If sc <> "00" Then
+            If sc <> "00" Or MapValueToRec <> "" Then
                 MapValueToRec = MapValueToRec & sc
             End If
 
             sc = myHex(rbuf(ix + 1))
-            If sc <> "00" Then
+            If sc <> "00" Or MapValueToRec <> "" Then
                 MapValueToRec = MapValueToRec & sc
             End If
             MapValueToRec = MapValueToRec & myHex(rbuf(ix))
@@ -693,17 +697,18 @@ Partial Public Class frmModbusRtu
             ListViewSend.Items.Add((i + 1).ToString())
             MapValueToSend = ""
             sc = myHex(rbuf(ix + 3))
-            If sc <> "00" Then
+            ' Only leading 00 bytes of the ID are left out.
+            If sc <> "00" Or MapValueToSend <> "" Then
                 MapValueToSend = MapValueToSend & sc
             End If
 
             sc = myHex(rbuf(ix + 2))
-            If sc <> "00" Then
+            If sc <> "00" Or MapValueToSend <> "" Then
                 MapValueToSend = MapValueToSend & sc
             End If
 
             sc = myHex(rbuf(ix + 1))
-            If sc <> "00" Then
+            If sc <> "00" Or MapValueToSend <> "" Then
                 MapValueToSend = MapValueToSend & sc
             End If
             MapValueToSend = MapValueToSend & myHex(rbuf(ix))

@@ -111,6 +111,15 @@ Partial Public Class frmModbusRtu
         ' 12 filters of 8 bytes from offset 32 end at byte 127, the last byte of the 128-byte
         ' V3.03 block.
         If mFilterGroup_V3 < FILTERNUM Then
+            ' Start and stop must be hex text, as refresh_Filter parses them; otherwise no row is
+            ' added.
+            Try
+                Convert.ToUInt32(txtStartID_V3.Text, 16)
+                Convert.ToUInt32(txtStopID_V3.Text, 16)
+            Catch ex As Exception
+                MsgBox("数据格式错误！")
+                Exit Sub
+            End Try
             ' The combo text is stored as the type. refresh_Filter treats any text other than the
             ' three known names as CAN1 standard.
             lvFilter_V3.Items.Add(cmbFilterMode_V3.Text)
