@@ -18,6 +18,10 @@ Public Class ModbusTcp
     Private mPort As Integer
     Private mReConnect As Boolean
     Private runThread As System.Threading.Thread
+    ''' <summary>
+    ''' Set by Close, so that Run_Thread ends; StartUSR clears it.
+    ''' </summary>
+    Private mClosed As Boolean
 
     ''' <summary>
     ''' This is one polled register block. AddrID labels each register in InputValue, and
@@ -60,13 +64,14 @@ Public Class ModbusTcp
 
     Public Function StartUSR() As Boolean
 
+        mClosed = False
         runThread = New System.Threading.Thread(AddressOf Run_Thread)
         runThread.Start()
 
     End Function
     ''' <summary>
     ''' While connected, this loop polls every block and then flushes queued writes. While
-    ''' disconnected, it waits 2 s and reconnects.
+    ''' disconnected, it waits 2 s and reconnects. It ends after Close.
     ''' </summary>
     Private Sub Run_Thread()
         Do
@@ -83,7 +88,9 @@ Public Class ModbusTcp
 
             End If
 
-        Loop
+        Loop Until mClosed
+        ' A Connect that ran while Close was called leaves a new socket open.
+        client.Client.Close()
     End Sub
     ''' <summary>
     ''' Function 3 and 4 blocks go to mapTable, 33 to mapTable33, and other codes are ignored. mNew
@@ -133,11 +140,11 @@ Public Class ModbusTcp
         Dim strtime As DateTime
         Dim e As Exception
 
-        ' mIPAddress must be an IP literal. Parse runs before the Try, so any other string throws
-        ' to the caller.
-        ipA = System.Net.IPAddress.Parse(mIPAddress)
-        endPoint = New System.Net.IPEndPoint(ipA, mPort)
         Try
+            ' mIPAddress must be an IP literal. Any other string makes Parse throw, and the Catch
+            ' records the fault.
+            ipA = System.Net.IPAddress.Parse(mIPAddress)
+            endPoint = New System.Net.IPEndPoint(ipA, mPort)
             ' This constructor connects before it returns. The loop below then waits up to 2 s
             ' more for Connected.
             client = New System.Net.Sockets.TcpClient(mIPAddress, mPort)
@@ -284,15 +291,14 @@ Public Class ModbusTcp
         Dim i As Integer
         Dim j As Integer
         ' SendStr holds "address,value;" pairs. It is processed only if a ';' appears after the
-        ' first character. It is copied and cleared first, so pairs appended during the writes
-        ' wait for the next cycle.
+        ' first character. It is taken and cleared in one step, so pairs appended during the
+        ' writes wait for the next cycle.
         If SendStr.IndexOf(";") > 0 Then
             Dim tmpStr As String
             Dim tString() As String
 
             Dim uM As Integer
-            tmpStr = SendStr
-            SendStr = ""
+            tmpStr = System.Threading.Interlocked.Exchange(SendStr, "")
             tString = Split(tmpStr, ";")
             uM = UBound(tString)
             For i = 0 To uM
@@ -632,6 +638,7 @@ Public Class ModbusTcp
 
 
     Public Sub Close()
+        mClosed = True
         client.Client.Close()
     End Sub
 End Class

@@ -10,11 +10,11 @@ Public Class ModbusTcpTests
     Private Const Port As Integer = 5020
 
     ''' <summary>
-    ''' Run_Thread loops for ever, so the test ends it from outside the class.
+    ''' Close ends the polling thread.
     ''' </summary>
     Private Shared Sub StopPolling(ByVal m As ModbusTcp)
-        CType(GetType(ModbusTcp).GetField("runThread", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(m), Thread).Abort()
         m.Close()
+        Assert.True(CType(GetType(ModbusTcp).GetField("runThread", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(m), Thread).Join(10000))
     End Sub
 
     <Fact>
