@@ -8,7 +8,6 @@ Partial Public Class frmModbusRtu
 
     Private Sub cmbComm_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbComm.SelectedIndexChanged
         Dim thisItem As ListViewItem
-        Dim baudnum, bustypenum As Integer
         Dim preItemText As String
         ' Refilling the list clears the selection first; that writes nothing into the row.
         If cmbComm.SelectedIndex < 0 Then Exit Sub
