@@ -58,7 +58,6 @@ Public Class FrmCANet
         Try
             ' A malformed address string makes Parse throw, and the Catch returns False.
             Dim tmpIP As IPAddress = System.Net.IPAddress.Parse(mIPAddress)
-            Dim tmpEndPoint As New IPEndPoint(tmpIP, mPort)
             ' This constructor connects before returning and throws on failure, which the Catch
             ' turns into False. The loop below then waits up to one second for Connected.
             mTcp = New TcpClient(mIPAddress, mPort)
@@ -396,11 +395,9 @@ Public Class FrmCANet
     ''' </summary>
     Public Sub doWithUpload()
         Dim i As Integer = 0
-        Dim mval As String
         Dim IPstr As String = ""
         Dim maskstr As String = ""
         Dim getwaystr As String = ""
-        mval = ""
         Dim mValue As UInt32 = 0
         If (readBuffer(0) = &H10) And (readBuffer(3) = &H8) Then   'judege data head   4-11bytes
             ' Byte 5 is offset by 2 before matching. A reply carrying &HD (the network request)
@@ -481,12 +478,6 @@ Public Class FrmCANet
                                 isHaveData = True
                         End Select
                     End If
-
-                Case 0   'Rec COM
-                    Dim comD As Integer = readBuffer(14)
-
-                Case 1   'Rec Can
-                    Dim recCan As Integer = readBuffer(14)
             End Select
         End If
     End Sub
@@ -802,7 +793,6 @@ Public Class FrmCANet
     End Sub
 
     Private Sub btnOpen_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOpen.Click
-        Dim mReadFileStream As System.IO.StreamReader
         Dim index As Integer
         OpenFileDialog1.InitialDirectory = Application.StartupPath
         OpenFileDialog1.Filter = "All files (*.cfg)|*.cfg"
