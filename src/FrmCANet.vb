@@ -1166,9 +1166,8 @@ Public Class FrmCANet
             ProgressBar1.Value = (k * 100) / (j \ len)
             labProcess.Text = ProgressBar1.Value.ToString + "%"
         Next
-        ' One second pause before the end frame, since READ_BUFFER_SIZE is 1000 and is used here
-        ' as milliseconds.
-        Thread.Sleep(READ_BUFFER_SIZE)     'sleep 1 second  a counter
+        ' One second pause before the end frame.
+        Thread.Sleep(1000)
         Application.DoEvents()      'to recvice data
         dat(0) = 10
         dat(1) = 3
