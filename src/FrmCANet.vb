@@ -154,24 +154,24 @@ Public Class FrmCANet
     ''' timeout, which also closes the socket.
     ''' </summary>
     Public Function getMode() As Byte
-        Dim mRecvData(100) As Byte
+        Dim msendData(100) As Byte
         'Command
-        mRecvData(0) = &H10
-        mRecvData(1) = &H0
-        mRecvData(2) = &H0
-        mRecvData(3) = &H8
-        mRecvData(4) = &H0
-        mRecvData(5) = &H14
-        mRecvData(6) = &H0
-        mRecvData(7) = &H0
-        mRecvData(8) = &H0
-        mRecvData(9) = &H0
-        mRecvData(10) = &H0
-        mRecvData(11) = &H0
-        mRecvData(12) = &H0
+        msendData(0) = &H10
+        msendData(1) = &H0
+        msendData(2) = &H0
+        msendData(3) = &H8
+        msendData(4) = &H0
+        msendData(5) = &H14
+        msendData(6) = &H0
+        msendData(7) = &H0
+        msendData(8) = &H0
+        msendData(9) = &H0
+        msendData(10) = &H0
+        msendData(11) = &H0
+        msendData(12) = &H0
         ' Cleared before sending so an earlier reply cannot end the wait.
         RecOK = False
-        SendData(mRecvData, 0, 13)
+        SendData(msendData, 0, 13)
         Dim iTimeDiff As TimeSpan
         Dim iRecStartTime As Date = Now
         Do
@@ -1253,26 +1253,26 @@ Public Class FrmCANet
 
     Dim deviceSn As String = ""
     Public Sub getSnMode1()
-        Dim mRecvData(100) As Byte
+        Dim msendData(100) As Byte
         Dim i As Byte
         Dim iTimeDiff As TimeSpan
         'Command
-        mRecvData(0) = &H10
-        mRecvData(1) = &H0
-        mRecvData(2) = &H0
-        mRecvData(3) = &H8
-        mRecvData(4) = &H0
-        mRecvData(5) = &H15
-        mRecvData(6) = &H0
-        mRecvData(7) = &H0
-        mRecvData(8) = &H0
-        mRecvData(9) = &H0
-        mRecvData(10) = &H0
-        mRecvData(11) = &H0
-        mRecvData(12) = &H0
+        msendData(0) = &H10
+        msendData(1) = &H0
+        msendData(2) = &H0
+        msendData(3) = &H8
+        msendData(4) = &H0
+        msendData(5) = &H15
+        msendData(6) = &H0
+        msendData(7) = &H0
+        msendData(8) = &H0
+        msendData(9) = &H0
+        msendData(10) = &H0
+        msendData(11) = &H0
+        msendData(12) = &H0
         RecOK = False
         deviceSn = ""
-        SendData(mRecvData, 0, 13)
+        SendData(msendData, 0, 13)
         Dim iRecStartTime As Date = Now
         Do
             Thread.Sleep(9)
