@@ -53,7 +53,7 @@ Module Gloable
     ''' <param name="mContent">名称</param>
     Private Function ReadFromString(ByVal rStr As String, mItem As String, ByVal mContent As String) As String
         Dim i As Integer
-        Dim [cstr] As String = rStr
+        Dim origStr As String = rStr
         Dim strArry() As String
         Dim begPos As Integer
         Dim mychar() As Char = {" "c, vbLf, vbCr, vbTab}
@@ -64,9 +64,9 @@ Module Gloable
         ' text, so it keeps its case.
         begPos = rStr.IndexOf("[" & mItem & "]")
         If begPos >= 0 Then
-            [cstr] = [cstr].Substring(begPos)
+            origStr = origStr.Substring(begPos)
             ' Lines are split on LF only. A trailing CR is removed by the Trim below.
-            strArry = [cstr].Split(CType(vbLf, Char))
+            strArry = origStr.Split(CType(vbLf, Char))
             ' Starts at 1 to skip the section header line. The next line starting with "[" ends
             ' the search.
             For i = 1 To UBound(strArry)
@@ -92,7 +92,7 @@ Module Gloable
     ''' </summary>
     <STAThread()>
     Public Sub main()
-        Dim ofrmModebusTcp As frmModbus
+        Dim ofrmModbusTcp As frmModbus
         Dim ofrmModbusRTU As frmModbusRtu
         Dim ofrmCanet As FrmCANet
         If dlgConnect.ShowDialog() = DialogResult.OK Then
@@ -107,9 +107,9 @@ Module Gloable
             gComNum = dlgConnect.cmbCom.SelectedIndex + 1
             Select Case gDeviceType
                 Case "Modbus/Tcp-Can"
-                    ofrmModebusTcp = New frmModbus
+                    ofrmModbusTcp = New frmModbus
                     ' Application.Run blocks until the form closes, and then main returns.
-                    Application.Run(ofrmModebusTcp)
+                    Application.Run(ofrmModbusTcp)
                 Case "CANREC"
                     ofrmModbusRTU = New frmModbusRtu
                     Application.Run(ofrmModbusRTU)
@@ -128,7 +128,6 @@ Module Gloable
         Dim crch, crcl, temn, temk, i, j As Byte
         crch = &HFF
         crcl = &HFF
-        i = 0
         For j = 0 To datalen - 1
             crcl = (crcl Xor indata(j))
             For i = 0 To 7
@@ -223,17 +222,17 @@ Module Gloable
             Select Case value(i)
                 Case "0", "1", "2", "3", "4", "5", "6", "7", "8", "9"
                     hex = Val(value(i))
-                Case Chr(Asc("A"))
+                Case "A"
                     hex = 10
-                Case Chr(Asc("B"))
+                Case "B"
                     hex = 11
-                Case Chr(Asc("C"))
+                Case "C"
                     hex = 12
-                Case Chr(Asc("D"))
+                Case "D"
                     hex = 13
-                Case Chr(Asc("E"))
+                Case "E"
                     hex = 14
-                Case Chr(Asc("F"))
+                Case "F"
                     hex = 15
             End Select
             ' 16 ^ n is a Double. Results above &H7FFFFFFF overflow Integer on conversion.
