@@ -133,18 +133,15 @@ Public Class ModbusTcp
     End Sub
 
     Public Function Connect() As Boolean
-        Dim endPoint As System.Net.IPEndPoint
         Dim ipA As System.Net.IPAddress
 
         Dim dt As TimeSpan
         Dim strtime As DateTime
-        Dim e As Exception
 
         Try
             ' mIPAddress must be an IP literal. Any other string makes Parse throw, and the Catch
             ' records the fault.
             ipA = System.Net.IPAddress.Parse(mIPAddress)
-            endPoint = New System.Net.IPEndPoint(ipA, mPort)
             ' This constructor connects before it returns. The loop below then waits up to 2 s
             ' more for Connected.
             client = New System.Net.Sockets.TcpClient(mIPAddress, mPort)
@@ -289,7 +286,6 @@ Public Class ModbusTcp
         Dim pTable(50) As Integer
         Dim pCount As Integer = 0
         Dim i As Integer
-        Dim j As Integer
         ' SendStr holds "address,value;" pairs. It is processed only if a ';' appears after the
         ' first character. It is taken and cleared in one step, so pairs appended during the
         ' writes wait for the next cycle.
@@ -343,8 +339,8 @@ Public Class ModbusTcp
                                 Dim k As Integer
                                 For k = 0 To pCount
                                     ' And 65535 keeps the low 16 bits, so -1 is sent as 255, 255.
-                                    sendByte(13 + k * 2) = (Val(pTable(k)) And 65535) \ 256
-                                    sendByte(13 + k * 2 + 1) = Val(pTable(k)) And 255
+                                    sendByte(13 + k * 2) = (pTable(k) And 65535) \ 256
+                                    sendByte(13 + k * 2 + 1) = pTable(k) And 255
                                 Next k
                                 rec16OutOK = False
                                 If SendData(sendByte, 0, 13 + (pCount + 1) * 2) Then
@@ -444,8 +440,8 @@ Public Class ModbusTcp
                             sendByte(12) = (pCount + 1) * 2
                             Dim k As Integer
                             For k = 0 To pCount
-                                sendByte(13 + k * 2) = (Val(pTable(k)) And 65535) \ 256
-                                sendByte(13 + k * 2 + 1) = Val(pTable(k)) And 255
+                                sendByte(13 + k * 2) = (pTable(k) And 65535) \ 256
+                                sendByte(13 + k * 2 + 1) = pTable(k) And 255
                             Next k
                             rec16OutOK = False
                             If SendData(sendByte, 0, 13 + (pCount + 1) * 2) Then
@@ -520,10 +516,6 @@ Public Class ModbusTcp
                         End If
 
                     End If
-
-
-                Else
-
                 End If
             Next i
 
@@ -560,7 +552,6 @@ Public Class ModbusTcp
                             recBuf = recBuf + mapAddr(i + 1).ToString + "," + (readBuffer(2 * i + 9) * 256 + readBuffer(2 * i + 10)).ToString + ";"
 
                         Next i
-                    Else
                     End If
                     ' InputValue is only appended to here as "id,value;" pairs and is never
                     ' cleared in this class.
@@ -574,7 +565,6 @@ Public Class ModbusTcp
                             recBuf = recBuf + mapAddr33(i + 1).ToString + "," + (readBuffer(2 * i + 9) * 256 + readBuffer(2 * i + 10)).ToString + ";"
 
                         Next i
-                    Else
                     End If
                     InputValue = InputValue + recBuf
                     recOK = True
@@ -630,8 +620,6 @@ Public Class ModbusTcp
                 client.Client.Close()
                 Return False
             End Try
-        Else
-
         End If
 
     End Function
