@@ -172,8 +172,6 @@ Partial Public Class frmModbus
         Dim recGroup As Integer
 
 
-        Dim ua As Byte
-        Dim ub As Byte
 
         If tmpstr = "CONFIG_ACK" Then
             ' Byte 12 selects the reply kind; only kind 1 fills the fields shown below.

@@ -11,7 +11,6 @@ Partial Public Class frmModbus
     Private Sub btnSetBase_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSetBase.Click
         Dim wtmp(200) As Byte
         Dim StartCount, ends As Short
-        Dim i As Integer
         Dim templ As UInt64
         wtmp(0) = 67 'C
         wtmp(1) = 79 'O
@@ -74,7 +73,7 @@ Partial Public Class frmModbus
 
     Private Sub btnSetRec_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSetRec.Click
         Dim wtmp(340) As Byte
-        Dim StartCount, ends As Short
+        Dim StartCount As Short
         Dim i As Integer
         i = 0
         wtmp(0) = 67 'C
@@ -108,7 +107,7 @@ Partial Public Class frmModbus
         ' fits at most 29 transmit entries. With more, the index runs past the end inside
         ' GetMapValue2's Try block and the error box is shown.
         Dim wtmp(340) As Byte
-        Dim StartCount, ends As Short
+        Dim StartCount As Short
         Dim i As Integer
         i = 0
         wtmp(0) = 67 'C
@@ -144,16 +143,12 @@ Partial Public Class frmModbus
     ''' </summary>
     Private Sub btnReadRec_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnReadRec.Click
         Dim wtmp(100) As Byte
-        Dim StartCount, ends As Short
-        Dim ta, ta1, ta2, ta3, tc As String
-        Dim t1, t2 As Integer
+        Dim StartCount As Short
+        Dim ta, ta1, ta2, ta3 As String
+        Dim t1 As Integer
         Dim startTime As Date
         Dim endTime As Timespan
         Dim tp As Long
-        Dim tb, tas As String
-        Dim tl, t3 As Integer
-        Dim ua, ub As Byte
-        Dim Tips() As String
         Dim tBuf(0 To 1023) As Byte
 
 
@@ -299,16 +294,12 @@ Partial Public Class frmModbus
 
     Private Sub btnReadSend_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnReadSend.Click
         Dim wtmp(100) As Byte
-        Dim StartCount, ends As Short
-        Dim ta, ta1, ta2, ta3, tc As String
-        Dim t1, t2 As Integer
+        Dim StartCount As Short
+        Dim ta, ta1, ta2, ta3 As String
+        Dim t1 As Integer
         Dim startTime As Date
         Dim endTime As Timespan
         Dim tp As Long
-        Dim tb, tas As String
-        Dim tl, t3 As Integer
-        Dim ua, ub As Byte
-        Dim Tips() As String
         Dim tBuf(0 To 1023) As Byte
 
 

@@ -172,7 +172,7 @@ Partial Public Class frmModbus
         '       00000001 ModBus通讯,
         '       00000010  =2  MODBUS 配置
         '       00000011 =3   MODBUS 发送数据
-        Dim I, J, K As Integer
+        Dim J, K As Integer
         Dim mIP As String
         Dim mID1 As String
         Dim mID2 As String
