@@ -624,9 +624,8 @@ Partial Public Class frmModbus
     Private Sub btnDownLoad_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnDownLoad.Click
         If ListViewRec.Items.Count > 0 Then      ' ListViewRec
 
-            ' READ_BUFFER_SIZE is 1000, so this freezes the UI for one second before each table is
-            ' sent.
-            System.Threading.Thread.Sleep(READ_BUFFER_SIZE)           '延时,等待上一次的通讯完毕s
+            ' This freezes the UI for one second before each table is sent.
+            System.Threading.Thread.Sleep(1000)           '延时,等待上一次的通讯完毕s
             DownLoadRec()       '下载Can Rec 2013-1-16
             RecOK = False       '未收到返回命令
             If Wait("Download Data Fault..2") = False Then Exit Sub
@@ -634,7 +633,7 @@ Partial Public Class frmModbus
         End If
         If ListViewSend.Items.Count > 0 Then      ' ListViewSend
 
-            System.Threading.Thread.Sleep(READ_BUFFER_SIZE)           '延时,等待上一次的通讯完毕s
+            System.Threading.Thread.Sleep(1000)           '延时,等待上一次的通讯完毕s
             DownLoadSend()      '下载Can Send 2013-1-16
             '----------------------------------------
             '开始等待返回命令

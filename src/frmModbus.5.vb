@@ -589,8 +589,8 @@ Partial Public Class frmModbus
       Me.labProcess.Text = Me.ProgressBar1.Value.ToString & "%"
     Next
 
-    ' This waits 1000 ms, the value of READ_BUFFER_SIZE, before the check command.
-    Thread.Sleep(READ_BUFFER_SIZE)
+    ' This waits 1000 ms before the check command.
+    Thread.Sleep(1000)
     Application.DoEvents()
 
     ''发送校验数据(0xA 0x03 飞源代码校验数据)
