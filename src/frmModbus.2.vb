@@ -247,7 +247,7 @@ Partial Public Class frmModbus
     End Sub
 #End Region
 
-    Private Sub frmMain_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmModbus_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         PanelFirst.Dock = DockStyle.Fill
 
         ' An unconnected client is created first so that Client.Connected can be checked before

@@ -386,7 +386,7 @@ Partial Public Class frmModbus
     End Sub
 
 
-    Private Sub btnOpen_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOpen1.Click
+    Private Sub btnOpen1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOpen1.Click
         Me.OpenFileDialog1.InitialDirectory = Application.StartupPath
         Me.OpenFileDialog1.Filter = "All files (*.*)|*.*"
         Me.OpenFileDialog1.FilterIndex = 2

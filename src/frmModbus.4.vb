@@ -4,7 +4,7 @@ Partial Public Class frmModbus
     Inherits System.Windows.Forms.Form
 
 
-    Private Sub btnConnect_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnConnect.Click
+    Private Sub btnConnect_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnConnect.Click
         ' The device tree is cleared before connecting, and the dialog opens with the first device
         ' type selected.
         TreeViewDevices.Nodes.Clear()            'Clear Device list
@@ -71,7 +71,7 @@ Partial Public Class frmModbus
         End Select
     End Sub
 
-    Private Sub Panel13_Paint(ByVal sender As System.Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles panelComm.Paint
+    Private Sub panelComm_Paint(ByVal sender As System.Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles panelComm.Paint
 
     End Sub
 

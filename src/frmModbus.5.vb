@@ -109,7 +109,7 @@ Partial Public Class frmModbus
 
   Function listRecToStr_S() As String
     Dim ret As String
-    ' Keys are "NUM" and zero-based row indexes, which are the keys btnOpen_Click_1 reads back.
+    ' Keys are "NUM" and zero-based row indexes, which are the keys btnOpen_Click reads back.
     ' The row text shown in column 0 is one-based.
     ret = "NUM=" & ListViewRec.Items.Count.ToString & vbCrLf
 
@@ -301,7 +301,7 @@ Partial Public Class frmModbus
   Private Sub btnSaveAs_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSaveAs.Click
     Dim mString As String
     mString = ""
-    ' Section and key names, including "Trasmit CAN", must match those read in btnOpen_Click_1, or
+    ' Section and key names, including "Trasmit CAN", must match those read in btnOpen_Click, or
     ' a saved file loads empty.
     mString = "[Setting]" & vbCrLf
     mString = mString + "IP=" + ListViewComm.Items(0).SubItems(1).Text + vbCrLf
@@ -332,7 +332,7 @@ Partial Public Class frmModbus
     End If
   End Sub
 
-  Private Sub btnOpen_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOpen.Click
+  Private Sub btnOpen_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOpen.Click
 
     OpenFileDialog1.InitialDirectory = Application.StartupPath
     OpenFileDialog1.Filter = "All files (*.cfg)|*.cfg"
