@@ -13,10 +13,8 @@ Partial Public Class frmModbus
     Public Function Connect(ByVal mip As String) As Boolean
 
         mIPAddress = mip
-        Dim rmEndPoint As System.Net.IPEndPoint
         Try
             Dim rmIPAddress As System.Net.IPAddress = System.Net.IPAddress.Parse(mIPAddress)
-            rmEndPoint = New System.Net.IPEndPoint(rmIPAddress, mPort)
             mTcp = New TcpClient(mIPAddress, mPort)
             Dim mtime As System.DateTime = Now
             ' The TcpClient constructor already connects synchronously. This loop waits at most
