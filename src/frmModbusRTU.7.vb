@@ -138,8 +138,8 @@ Partial Public Class frmModbusRtu
             ProgressBar1.Value = (i * 100 / (length \ vLen))
             labProcess.Text = ProgressBar1.Value.ToString & "%"
         Next
-        ' Wait READ_BUFFER_SIZE milliseconds before sending the finish command.
-        System.Threading.Thread.Sleep(READ_BUFFER_SIZE)
+        ' Wait one second before sending the finish command.
+        System.Threading.Thread.Sleep(1000)
         Application.DoEvents()
 
         ReDim vCmd(9)
