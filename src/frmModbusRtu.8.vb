@@ -716,7 +716,7 @@ loop3:
     End Sub
 
     Function ReadCFG_V3() As Boolean
-        Dim j, i As Integer
+        Dim i As Integer
         Dim crcValue As Integer
 
         inBufIndex = 0
