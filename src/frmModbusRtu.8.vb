@@ -537,14 +537,14 @@ loop3:
     End Sub
 
 
-    Private Sub cmbMode_V3_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles bmfiletype.SelectedIndexChanged
+    Private Sub bmfiletype_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles bmfiletype.SelectedIndexChanged
         mCFG(0) = bmfiletype.SelectedIndex
     End Sub
-    Private Sub cmbDirect_V3_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles bmCanBaud1.SelectedIndexChanged
+    Private Sub bmCanBaud1_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles bmCanBaud1.SelectedIndexChanged
         mCFG(1) = bmCanBaud1.SelectedIndex
     End Sub
 
-    Private Sub chkEnableInfo_V3_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Enablesoft.CheckedChanged
+    Private Sub Enablesoft_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Enablesoft.CheckedChanged
         ' mCFG(2) holds this flag as 1 or 0, and the three dependent groups follow it.
         mCFG(2) = IIf(Enablesoft.Checked, 1, 0)
         If Enablesoft.Checked Then
@@ -558,11 +558,11 @@ loop3:
         End If
     End Sub
 
-    Private Sub cmbRS232Baud_V3_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles softCanBaud1.SelectedIndexChanged
+    Private Sub softCanBaud1_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles softCanBaud1.SelectedIndexChanged
         mCFG(7) = softCanBaud1.SelectedIndex
     End Sub
 
-    Private Sub cmbDataLen_V3_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles softfiletime.SelectedIndexChanged
+    Private Sub softfiletime_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles softfiletime.SelectedIndexChanged
         mCFG(5) = softfiletime.SelectedIndex
     End Sub
 
