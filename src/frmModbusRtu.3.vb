@@ -80,11 +80,11 @@ Partial Public Class frmModbusRtu
         Try
             With moRS232
                 .Port = mComNum                 '串口
-                .BaudRate = Integer.Parse("115200")
+                .BaudRate = 115200
                 .DataBit = 8
                 .StopBit = Rs232.DataStopBit.StopBit_1
                 .Parity = Rs232.DataParity.Parity_None
-                .Timeout = Integer.Parse("50")
+                .Timeout = 50
             End With
 
             moRS232.Open()
