@@ -125,15 +125,15 @@ Partial Public Class frmModbusRtu
 
             RecWaitTimer = 0
 
-            ' The wait is capped at READ_BUFFER_SIZE passes of at least 1 ms each.
-            For mTime = 1 To READ_BUFFER_SIZE
+            ' The wait is capped at 1000 passes of at least 1 ms each.
+            For mTime = 1 To 1000
 
                 Thread.Sleep(1)
                 ' DoEvents keeps the form responsive while this loop runs on the UI thread.
                 Application.DoEvents()
 
                 RecWaitTimer += 1
-                If RecWaitTimer >= READ_BUFFER_SIZE Then Exit For
+                If RecWaitTimer >= 1000 Then Exit For
 
                 ' A valid reply needs at least 16 bytes: header &H0A &H04, then 11 serial
                 ' characters at offsets 5 to 15.
