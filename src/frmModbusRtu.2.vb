@@ -3,8 +3,6 @@ Imports EtherCanConfig.EtherCanLib
 Partial Public Class frmModbusRtu
     Inherits System.Windows.Forms.Form
 
-    Private mPort As Short = 22080
-
     Private readBuffer(1000) As Byte
     Private RecOK As Boolean = False '定义接收数据完成标记
     Private isConnect As Boolean = False

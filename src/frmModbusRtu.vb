@@ -66,7 +66,6 @@ Partial Public Class frmModbusRtu
     ''' holding a reference to the form can replace or close the client.
     ''' </summary>
     Public mTcp As TcpClient
-    Private mIPAddress As String
     ''' <summary>
     ''' Being a Const, this value is fixed at build time and substituted at every use, so changing
     ''' it resizes everything sized from it at once.
