@@ -9,7 +9,7 @@ Partial Public Class frmModbusRtu
 
 
     Private Sub GetIP()
-        Dim i, j As Int16
+        Dim i As Int16
         Dim nowtime As Date
         Dim recStr1, recStr2, recStr3 As String
         Dim btemp As Byte
@@ -18,8 +18,7 @@ Partial Public Class frmModbusRtu
         Dim sData9 As String
         Dim re_port As Int32
         Dim NowBaud As Long
-        Dim a_len, maxInterlainoLen, baud_cbm As Int32
-        Dim strA() As String
+        Dim a_len, maxInterlainoLen As Int32
 
         ' Request header: ten ASCII command bytes, two zero bytes, then the function code at index
         ' FILTERNUM (12); any payload starts at index 13.
@@ -151,15 +150,11 @@ Partial Public Class frmModbusRtu
 
 
     Private Sub btnSetBase_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSetBase.Click
-        Dim i, j As Int32
+        Dim i As Int32
         Dim a(200) As Byte
         Dim add As UInt64
-        Dim recStr(), tempStr As String
-        Dim ip1, ip2, ip3, ip4 As Int16
-        Dim b_cmb, a_len, count As Int16
-        Dim mac1, mac2 As UInt16
-        Dim re_port As Int32
-        Dim temp1 As Int32
+        Dim recStr() As String
+        Dim b_cmb As Int16
 
         a(0) = Asc("C")
         a(1) = Asc("O")
@@ -218,9 +213,8 @@ Partial Public Class frmModbusRtu
     End Sub
 
     Private Sub btnSetRec_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSetRec.Click
-        Dim i, sendLen, curLen, j As Int32
+        Dim sendLen As Int32
         Dim a(340) As Byte
-        Dim recStr As String
 
         a(0) = Asc("C")
         a(1) = Asc("O")
@@ -248,9 +242,8 @@ Partial Public Class frmModbusRtu
     End Sub
 
     Private Sub btnSetSend_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSetSend.Click
-        Dim i, sendLen, curLen, j As Int32
+        Dim sendLen As Int32
         Dim a(340) As Byte
-        Dim recStr As String
 
         a(0) = Asc("C")
         a(1) = Asc("O")
@@ -278,10 +271,8 @@ Partial Public Class frmModbusRtu
     End Sub
 
     Private Sub btnReadRec_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnReadRec.Click
-        Dim i, j As Int16
+        Dim i As Int16
         Dim a(100) As Byte
-        Dim add As UInt64
-        Dim recStr(), tempStr As String
         Dim nowtime As Date
         Dim recStr1, recStr2, recStr3 As String
         Dim btemp As Byte
@@ -289,8 +280,7 @@ Partial Public Class frmModbusRtu
         Dim sData9 As String
         Dim re_port As Int32
         Dim NowBaud As Long
-        Dim a_len, maxInterlainoLen, baud_cbm As Int32
-        Dim strA() As String
+        Dim a_len, maxInterlainoLen As Int32
         a(0) = Asc("C")
         a(1) = Asc("O")
         a(2) = Asc("N")
@@ -418,10 +408,8 @@ Partial Public Class frmModbusRtu
     End Function
 
     Private Sub btnReadSend_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnReadSend.Click
-        Dim i, j As Int16
+        Dim i As Int16
         Dim a(100) As Byte
-        Dim add As UInt64
-        Dim recStr(), tempStr As String
         Dim nowtime As Date
         Dim recStr1, recStr2, recStr3 As String
         Dim btemp As Byte
@@ -429,8 +417,7 @@ Partial Public Class frmModbusRtu
         Dim sData9 As String
         Dim re_port As Int32
         Dim NowBaud As Long
-        Dim a_len, maxInterlainoLen, baud_cbm As Int32
-        Dim strA() As String
+        Dim a_len, maxInterlainoLen As Int32
 
         a(0) = Asc("C")
         a(1) = Asc("O")
@@ -529,7 +516,7 @@ Partial Public Class frmModbusRtu
         End If
     End Sub
     Public Sub downMap()
-        Dim add, i As Int32
+        Dim add As Int32
         Dim mStr As String
         Dim mbuf(1000) As Byte
 
@@ -565,7 +552,7 @@ Partial Public Class frmModbusRtu
         Dim i, fangde_add As Int32
         Dim ip_Add, mac_Add As UInt32
         Dim charA() As String
-        Dim stra, strB(), recStr As String
+        Dim strB() As String
 
         fangde_add = start
         ' Each line is one entry "ID,d1,d2,h3,d4": the ID and the fourth field in hex, the others
@@ -661,7 +648,7 @@ Partial Public Class frmModbusRtu
         End If
     End Sub
     Public Sub downMap2()
-        Dim add, i As Int32
+        Dim add As Int32
         Dim mStr As String
         Dim mbuf(1000) As Byte
 
