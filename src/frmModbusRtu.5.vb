@@ -328,7 +328,7 @@ Partial Public Class frmModbusRtu
 #End Region
 #Region "连接、状态刷新按钮事件"
 
-    Private Sub btnConnect_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnConnect.Click
+    Private Sub btnConnect_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnConnect.Click
         TreeViewDevices.Nodes.Clear()
         dlgConnect.cmbDeviceType.SelectedIndex = 0
         If dlgConnect.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
@@ -388,7 +388,7 @@ Partial Public Class frmModbusRtu
 
     End Sub
 
-    Private Sub Panel13_Paint(ByVal sender As System.Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles panelComm.Paint
+    Private Sub panelComm_Paint(ByVal sender As System.Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles panelComm.Paint
 
     End Sub
 #End Region

@@ -530,7 +530,7 @@ Partial Public Class frmModbusRtu
         End If
     End Sub
 
-    Private Sub btnOpen_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOpen.Click
+    Private Sub btnOpen_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOpen.Click
 
 
         OpenFileDialog1.InitialDirectory = Application.StartupPath
