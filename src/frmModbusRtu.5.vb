@@ -20,7 +20,7 @@ Partial Public Class frmModbusRtu
         msg = strTemp.TrimEnd(vbCr, vbLf).Split(vbLf)
         sLen = msg.Length
         If msg.Length > 32 Then
-            Return CType(0, Object)
+            Return 0
         End If
 
         ' byte terdepan buat jumlah data
@@ -29,7 +29,7 @@ Partial Public Class frmModbusRtu
             For i = 0 To msg.Length - 1
                 'kill carriage return(at The End Of Each Line)
                 If msg(i).Substring(msg(i).Length - 1) = vbCr Then
-                    msg(i) = msg(i).Substring(0, CInt(msg(i).Length - 1))
+                    msg(i) = msg(i).Substring(0, msg(i).Length - 1)
                 End If
             Next
 
@@ -46,13 +46,13 @@ Partial Public Class frmModbusRtu
                         iCount = Convert.ToUInt32(arrpath(0), 16)
                         mBuf(ix) = CByte(iCount Mod 256)
                         ix = ix + 1
-                        iCount = CUInt(iCount \ 256)
+                        iCount = iCount \ 256
                         mBuf(ix) = CByte(iCount Mod 256)
                         ix = ix + 1
-                        iCount = CUInt(iCount \ 256)
+                        iCount = iCount \ 256
                         mBuf(ix) = CByte(iCount Mod 256)
                         ix = ix + 1
-                        iCount = CUInt(iCount \ 256)
+                        iCount = iCount \ 256
                         mBuf(ix) = CByte(iCount Mod 256)
                         ix = ix + 1
                         ' Val reads decimal and gives 0 for text it cannot read. Only the low byte
@@ -83,18 +83,18 @@ Partial Public Class frmModbusRtu
                         iCount = CUInt(Val(arrpath(6)))
                         mBuf(ix) = CByte(iCount Mod 256)
                         ix = ix + 1
-                        iCount = CUInt(iCount \ 256)
+                        iCount = iCount \ 256
                         mBuf(ix) = CByte(iCount Mod 256)
                         ix = ix + 1
                     Else
-                        Return CType(0, Object)
+                        Return 0
                     End If
                 Else
-                    Return CType(0, Object)
+                    Return 0
                 End If
             Next
         Catch ee As Exception
-            GetMapValue2 = CType(0, Object)
+            GetMapValue2 = 0
             Return GetMapValue2
         End Try
         GetMapValue2 = ix - start
@@ -113,7 +113,7 @@ Partial Public Class frmModbusRtu
         MapValueToStr2 = ""
         ix = start
         sc = ""
-        For i = 0 To CInt(mLen - 1)
+        For i = 0 To mLen - 1
             idStart = MapValueToStr2.Length
             sc = myHex(rbuf(ix + 3))
             ' Leading upper ID bytes whose text is "00" are left out. The byte at ix is always
